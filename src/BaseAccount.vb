@@ -487,7 +487,7 @@ Public Class BaseAccount
     ''' Name1 are empty.
     ''' </summary>
     Sub ApplyBussinessLogic()
-        If String.IsNullOrEmpty(AccountDetails.AccountHeadId) Then
+        If AccountDetails.AccountHeadId Is Nothing Then
             Throw New Exception(String.Format("{0} is required.", "AccountHead ID"))
         End If
         If String.IsNullOrEmpty(Client.Title) AndAlso String.IsNullOrEmpty(Client.Name1) Then

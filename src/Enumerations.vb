@@ -99,6 +99,13 @@ Public Class Enumerations
         Compound
         Discounted = 95
         FLAT = 239
+        Diminishing
+        FlatOnOutstanding
+        FlatOnSanction
+        SimpleInterest
+        FlatSimpleInterest
+        Deposit
+        None
     End Enum
 
     Public Enum eDepositInterestCalculationMethod

@@ -248,7 +248,7 @@ Public Class StandardAccount
     Public Overloads Function DeleteAccount(ByVal accountId As Integer, ByVal transaction As DbTransaction) As Boolean
         Dim exp As Exception
         Try
-            If Not Transaction.IsAccountHavingTransactions(accountId) Then
+            If Not RetailBanking.Transaction.IsAccountHavingTransactions(accountId) Then
                 'check account closed, opened or modified today or not??
                 CheckAccountPassedOrModified(accountId)
                 ' Joint rows are removed before the account itself, within the same transaction.
@@ -306,7 +306,7 @@ Public Class StandardAccount
 
         ' CategoryCode was already checked for Nothing above, so .Value always has a value here. A
         ' joint-category account needs at least one joint.
-        If AccountDetails.CategoryCode.Value = GeneralLedger.Category.Joint AndAlso _jointDetails.Count <= 0 Then
+        If AccountDetails.CategoryCode.Value = Enumerations.eCategoryCode.Joint AndAlso _jointDetails.Count <= 0 Then
             Throw New Exception(String.Format("{0} is required.", "Joint Account Detail"))
         End If
 
