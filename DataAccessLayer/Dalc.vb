@@ -46,6 +46,7 @@ Public Class Dalc(Of T As New)
         Dim sql As String = String.Format("insert into {0} ({1}) values ({2}); select SCOPE_IDENTITY()", Table,
                                           String.Join(", ", columns.Select(Function(p) p.Name)),
                                           String.Join(", ", columns.Select(Function(p) "@" & p.Name)))
+        If columns.Count = 0 Then sql = String.Format("insert into {0} default values; select SCOPE_IDENTITY()", Table)
         Using command As DbCommand = CreateCommand(sql, transaction)
             AddParameters(command, value, columns)
             newId = CInt(command.ExecuteScalar())
