@@ -3,25 +3,6 @@ Imports Pelravia.Bank.RetailBanking
 Public Class AccountKindTests
     Inherits TestDatabase
 
-    ''' <summary>Client and account details of a new saving-type account, open and entered by the clerk.</summary>
-    Private Shared Function Fill(Of TAccount As StandardAccount)(ByVal account As TAccount, Optional ByVal name As String = "Uma") As TAccount
-        With account
-            .Client.TitleId = 1
-            .Client.Name1 = name
-            .Client.Address.AddressLine1 = "5 River Road"
-            .AccountDetails.AccountHeadId = SavingHead
-            .AccountDetails.OrgElementId = 1
-            .AccountDetails.AccountOpenDate = #1/5/2026#
-            .AccountDetails.AccountStatusCode = 8
-            .AccountDetails.CategoryCode = 1
-            .AccountDetails.Balance = 0
-            .AccountDetails.EnteredBy = Clerk
-            .AccountDetails.LastModifiedBy = Clerk
-            .AccountDetails.LastModifiedOn = #2/5/2026#
-        End With
-        Return account
-    End Function
-
     Private Shared Function Address(ByVal line As String) As b_Address
         Return New b_Address With {.AddressLine1 = line}
     End Function
@@ -112,12 +93,12 @@ Public Class AccountKindTests
         loaded.GetAccountDetails(accountId)
         Assert.Equal(25000D, loaded.Fd.DepositAmount)
         loaded.Fd.DepositAmount = 30000
-        loaded.Client.Name1 = "Uma Devi"
+        loaded.Client.Name1 = "Asha Devi"
         loaded.ModifyAccount()
         Dim modified As New CallDepositAccount
         modified.GetAccountDetails(accountId)
         Assert.Equal(30000D, modified.Fd.DepositAmount)
-        Assert.Equal("Uma Devi", Logged(accountId, "Name1").NewValue)
+        Assert.Equal("Asha Devi", Logged(accountId, "Name1").NewValue)
 
         modified.DeleteAccount(accountId)
         Assert.Equal(0L, Rows("d_Fd", accountId))

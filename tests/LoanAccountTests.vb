@@ -15,18 +15,8 @@ Public Class LoanAccountTests
     End Sub
 
     Private Shared Function NewLoan(Optional ByVal head As Integer = LoanHead) As LoanAccount
-        Dim account As New LoanAccount
+        Dim account As LoanAccount = Fill(New LoanAccount, "Kiran", head)
         With account
-            .Client.TitleId = 1
-            .Client.Name1 = "Kiran"
-            .Client.Address.AddressLine1 = "9 Mill Road"
-            .AccountDetails.AccountHeadId = head
-            .AccountDetails.OrgElementId = 1
-            .AccountDetails.AccountOpenDate = #1/1/2026#
-            .AccountDetails.AccountStatusCode = 8
-            .AccountDetails.CategoryCode = 1
-            .AccountDetails.Balance = 0
-            .AccountDetails.EnteredBy = Clerk
             .Loan = New c_Loan With {.LoanSchemeId = 1, .ApplicationDate = #12/20/2025#, .ApprovalDate = #1/1/2026#, .LoanPeriod = 12, .ExpiryDate = #12/31/2026#,
                 .LoanAmount = 100000, .DisbursementAmount = 100000, .InstallmentAmount = 8884.88D, .InterestInstallmentAmount = 0, .InstallmentAppliedFrequency = 71,
                 .InterestCalculationMethod = 124, .FirstPrincipleDueDate = #2/1/2026#, .CreatedBy = Clerk, .CreatedOn = #1/1/2026#}

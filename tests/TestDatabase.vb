@@ -1,5 +1,6 @@
 Imports System.Data.Common
 Imports System.IO
+Imports Pelravia.Bank.RetailBanking
 Imports Pelravia.Practices.EnterpriseLibrary.Data
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -45,20 +46,26 @@ Public MustInherit Class TestDatabase
 
     ''' <summary>A general account of a new client, open (status 8), entered by the clerk.</summary>
     Protected Shared Function NewGeneralAccount(Optional ByVal name As String = "Asha") As GeneralAccount
-        Dim account As New GeneralAccount
+        Return Fill(New GeneralAccount, name)
+    End Function
+
+    ''' <summary>Client and details of a new account under the head, open (status 8), entered by the clerk.</summary>
+    Protected Shared Function Fill(Of TAccount As BaseAccount)(ByVal account As TAccount, Optional ByVal name As String = "Asha", Optional ByVal head As Integer = SavingHead) As TAccount
         With account
             .Client.TitleId = 1
             .Client.Name1 = name
             .Client.Name3 = "Rao"
             .Client.Pan = "PAN" & name
             .Client.Address.AddressLine1 = "1 Main Road"
-            .AccountDetails.AccountHeadId = SavingHead
+            .AccountDetails.AccountHeadId = head
             .AccountDetails.OrgElementId = 1
             .AccountDetails.AccountOpenDate = #1/2/2026#
             .AccountDetails.AccountStatusCode = 8
             .AccountDetails.CategoryCode = 1
             .AccountDetails.Balance = 0
             .AccountDetails.EnteredBy = Clerk
+            .AccountDetails.LastModifiedBy = Clerk
+            .AccountDetails.LastModifiedOn = #2/5/2026#
         End With
         Return account
     End Function
