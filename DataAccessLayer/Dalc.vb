@@ -16,23 +16,23 @@ Public Class Dalc(Of T As New)
     Private Shared ReadOnly Table As String = GetType(T).Name
 
     Public Shared Function Retrieve(ByVal criteria As String, Optional ByVal connectionStringName As String = Nothing) As List(Of T)
-        Dim result As New List(Of T)
-        Using command As DbCommand = CreateCommand(String.Format("select * from {0} where {1}", Table, criteria), Nothing, If(connectionStringName, ConfigManager.ConnectionStringName))
-            Using reader As DbDataReader = command.ExecuteReader()
-                While reader.Read()
-                    Dim item As New T
-                    For i As Integer = 0 To reader.FieldCount - 1
-                        Dim prop As PropertyInfo = GetType(T).GetProperty(reader.GetName(i), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
-                        If prop IsNot Nothing AndAlso Not reader.IsDBNull(i) Then
-                            prop.SetValue(item, ToPropertyType(reader.GetValue(i), prop.PropertyType))
-                        End If
-                    Next
-                    result.Add(item)
-                End While
-            End Using
-            Close(command, Nothing)
-        End Using
-        Return result
+        Return Run(String.Format("select * from {0} where {1}", Table, criteria), Nothing,
+            Function(command)
+                Dim result As New List(Of T)
+                Using reader As DbDataReader = command.ExecuteReader()
+                    Dim columns As PropertyInfo() = Enumerable.Range(0, reader.FieldCount).Select(Function(i) GetType(T).GetProperty(reader.GetName(i), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)).ToArray()
+                    While reader.Read()
+                        Dim item As New T
+                        For i As Integer = 0 To columns.Length - 1
+                            If columns(i) IsNot Nothing AndAlso Not reader.IsDBNull(i) Then
+                                columns(i).SetValue(item, ToPropertyType(reader.GetValue(i), columns(i).PropertyType))
+                            End If
+                        Next
+                        result.Add(item)
+                    End While
+                End Using
+                Return result
+            End Function, connectionStringName)
     End Function
 
     ''' <summary>Nothing when no row has the key.</summary>
@@ -47,11 +47,11 @@ Public Class Dalc(Of T As New)
                                           String.Join(", ", columns.Select(Function(p) p.Name)),
                                           String.Join(", ", columns.Select(Function(p) "@" & p.Name)))
         If columns.Count = 0 Then sql = String.Format("insert into {0} default values; select SCOPE_IDENTITY()", Table)
-        Using command As DbCommand = CreateCommand(sql, transaction)
-            AddParameters(command, value, columns)
-            newId = CInt(command.ExecuteScalar())
-            Close(command, transaction)
-        End Using
+        newId = CInt(Run(sql, transaction,
+            Function(command)
+                AddParameters(command, value, columns)
+                Return command.ExecuteScalar()
+            End Function))
     End Sub
 
     ''' <summary>By key.</summary>
@@ -69,27 +69,24 @@ Public Class Dalc(Of T As New)
         Dim sql As String = String.Format("update {0} set {1} where {2}", Table,
                                           String.Join(", ", columns.Select(Function(p) String.Format("{0} = @{0}", p.Name))), criteria)
         If keyParameter IsNot Nothing Then columns.Add(keyParameter)
-        Using command As DbCommand = CreateCommand(sql, transaction)
-            AddParameters(command, value, columns)
-            command.ExecuteNonQuery()
-            Close(command, transaction)
-        End Using
+        Run(sql, transaction,
+            Function(command)
+                AddParameters(command, value, columns)
+                Return command.ExecuteNonQuery()
+            End Function)
     End Sub
 
     Public Shared Sub Delete(ByVal criteria As String, Optional ByVal transaction As DbTransaction = Nothing)
-        Using command As DbCommand = CreateCommand(String.Format("delete from {0} where {1}", Table, criteria), transaction)
-            command.ExecuteNonQuery()
-            Close(command, transaction)
-        End Using
+        Run(String.Format("delete from {0} where {1}", Table, criteria), transaction, Function(command) command.ExecuteNonQuery())
     End Sub
 
     ''' <summary>By key.</summary>
     Public Shared Sub Delete(ByVal value As T, Optional ByVal transaction As DbTransaction = Nothing)
-        Using command As DbCommand = CreateCommand(String.Format("delete from {0} where {1} = @{1}", Table, Key.Name), transaction)
-            AddParameters(command, value, {Key})
-            command.ExecuteNonQuery()
-            Close(command, transaction)
-        End Using
+        Run(String.Format("delete from {0} where {1} = @{1}", Table, Key.Name), transaction,
+            Function(command)
+                AddParameters(command, value, {Key})
+                Return command.ExecuteNonQuery()
+            End Function)
     End Sub
 
     ''' <summary>A column per property, named as the property.</summary>
@@ -104,24 +101,26 @@ Public Class Dalc(Of T As New)
         Return table
     End Function
 
-    Private Shared Function CreateCommand(ByVal sql As String, ByVal transaction As DbTransaction, Optional ByVal connectionStringName As String = Nothing) As DbCommand
-        Dim connection As DbConnection
-        If transaction IsNot Nothing Then
-            connection = transaction.Connection
-        Else
-            connection = New Database(If(connectionStringName, ConfigManager.ConnectionStringName)).CreateConnection()
-            connection.Open()
+    ''' <summary>
+    ''' Runs work on a command for sql, in the transaction, or else on a connection of its own (the
+    ''' named one, else the default) that is closed afterwards whether work succeeds or not.
+    ''' </summary>
+    Private Shared Function Run(Of TResult)(ByVal sql As String, ByVal transaction As DbTransaction, ByVal work As Func(Of DbCommand, TResult), Optional ByVal connectionStringName As String = Nothing) As TResult
+        Dim own As DbConnection = Nothing
+        If transaction Is Nothing Then
+            own = New Database(If(connectionStringName, ConfigManager.ConnectionStringName)).CreateConnection()
+            own.Open()
         End If
-        Dim command As DbCommand = connection.CreateCommand()
-        command.Transaction = transaction
-        command.CommandText = sql
-        Return command
+        Try
+            Using command As DbCommand = If(own, transaction.Connection).CreateCommand()
+                command.Transaction = transaction
+                command.CommandText = sql
+                Return work(command)
+            End Using
+        Finally
+            If own IsNot Nothing Then own.Dispose()
+        End Try
     End Function
-
-    ''' <summary>Closes the connection that CreateCommand opened for a call without a transaction.</summary>
-    Private Shared Sub Close(ByVal command As DbCommand, ByVal transaction As DbTransaction)
-        If transaction Is Nothing Then command.Connection.Dispose()
-    End Sub
 
     Private Shared Sub AddParameters(ByVal command As DbCommand, ByVal value As T, ByVal columns As IEnumerable(Of PropertyInfo))
         For Each prop As PropertyInfo In columns
