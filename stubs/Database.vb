@@ -23,22 +23,12 @@ Public Class Database
     End Function
 
     Public Function ExecuteScalar(ByVal commandType As CommandType, ByVal commandText As String) As Object
-        Using connection As DbConnection = CreateConnection()
-            connection.Open()
-            Using command As DbCommand = connection.CreateCommand()
-                command.CommandType = commandType
-                command.CommandText = commandText
-                Return command.ExecuteScalar()
-            End Using
-        End Using
+        Return Execute(commandType, commandText, Function(command) command.ExecuteScalar())
     End Function
 
     Public Function ExecuteDataSet(ByVal commandType As CommandType, ByVal commandText As String) As DataSet
-        Using connection As DbConnection = CreateConnection()
-            connection.Open()
-            Using command As DbCommand = connection.CreateCommand()
-                command.CommandType = commandType
-                command.CommandText = commandText
+        Return Execute(commandType, commandText,
+            Function(command)
                 Dim result As New DataSet
                 Using reader As DbDataReader = command.ExecuteReader()
                     Dim table As New DataTable
@@ -46,6 +36,16 @@ Public Class Database
                     result.Tables.Add(table)
                 End Using
                 Return result
+            End Function)
+    End Function
+
+    Private Function Execute(Of TResult)(ByVal commandType As CommandType, ByVal commandText As String, ByVal work As Func(Of DbCommand, TResult)) As TResult
+        Using connection As DbConnection = CreateConnection()
+            connection.Open()
+            Using command As DbCommand = connection.CreateCommand()
+                command.CommandType = commandType
+                command.CommandText = commandText
+                Return work(command)
             End Using
         End Using
     End Function
