@@ -1,5 +1,7 @@
 -- Schema of the retail banking database: one table per Model class, the view the loan code reads.
 -- The first column of each table is its key; an INTEGER PRIMARY KEY numbers itself on insert.
+-- Amounts and rates are REAL, so every value keeps its fraction whatever the other rows hold;
+-- b_Code.SubCode is NUMERIC, so a numeric code compares as a number and 'SI' stays text.
 CREATE TABLE a_User (
     UserId INTEGER PRIMARY KEY,
     Level INT,
@@ -13,7 +15,7 @@ CREATE TABLE b_Account (
     AccountNumberForDisplay NVARCHAR(200),
     AccountOpenDate DATETIME,
     AccountStatusCode INT,
-    Balance DECIMAL(18,4),
+    Balance REAL,
     CategoryCode INT,
     ClientId INT,
     EnteredBy INT,
@@ -68,18 +70,18 @@ CREATE TABLE b_Client (
 CREATE TABLE b_Code (
     CodeId INTEGER PRIMARY KEY,
     MainCode NVARCHAR(200),
-    SubCode NVARCHAR(200),
+    SubCode NUMERIC,
     Description NVARCHAR(200),
     Param1 NVARCHAR(200)
 );
 CREATE TABLE b_Interest (
     AccountId INT,
     ToDate DATETIME,
-    OpeningBalance DECIMAL(18,4),
-    OpeningInterest DECIMAL(18,4),
-    CurrentInterest DECIMAL(18,4),
-    InterestReceivablePayable DECIMAL(18,4),
-    InterestReceivedPaid DECIMAL(18,4)
+    OpeningBalance REAL,
+    OpeningInterest REAL,
+    CurrentInterest REAL,
+    InterestReceivablePayable REAL,
+    InterestReceivedPaid REAL
 );
 CREATE TABLE b_Joint (
     JointId INTEGER PRIMARY KEY,
@@ -126,7 +128,7 @@ CREATE TABLE c_FdLienInfo (
     FdLienInfoId INTEGER PRIMARY KEY,
     LoanAccountId INT,
     DepositAccountId INT,
-    LienAmount DECIMAL(18,4),
+    LienAmount REAL,
     IsActive BIT
 );
 CREATE TABLE c_GoldDetails (
@@ -152,10 +154,10 @@ CREATE TABLE c_Loan (
     ApprovalDate DATETIME,
     LoanPeriod INT,
     ExpiryDate DATETIME,
-    LoanAmount DECIMAL(18,4),
-    DisbursementAmount DECIMAL(18,4),
-    InstallmentAmount DECIMAL(18,4),
-    InterestInstallmentAmount DECIMAL(18,4),
+    LoanAmount REAL,
+    DisbursementAmount REAL,
+    InstallmentAmount REAL,
+    InterestInstallmentAmount REAL,
     InstallmentAppliedFrequency INT,
     InterestCalculationMethod INT,
     FirstPrincipleDueDate DATETIME,
@@ -174,8 +176,8 @@ CREATE TABLE c_LoanInterestHistory (
     AccountId INT,
     FromDate DATETIME,
     ToDate DATETIME,
-    InterestRate DECIMAL(18,4),
-    PenalInterestRateAfterExpiry DECIMAL(18,4)
+    InterestRate REAL,
+    PenalInterestRateAfterExpiry REAL
 );
 CREATE TABLE c_LoanNscDetail (
     LoanNscDetailId INTEGER PRIMARY KEY,
@@ -191,10 +193,10 @@ CREATE TABLE c_RepaymentSchedule (
     CurrentInstallmentNumber INT,
     TotalInstallments INT,
     ExpectedDate DATETIME,
-    EMI DECIMAL(18,4),
-    ExpectedBalance DECIMAL(18,4),
-    ExpectedInterestAmount DECIMAL(18,4),
-    InterestRate DECIMAL(18,4),
+    EMI REAL,
+    ExpectedBalance REAL,
+    ExpectedInterestAmount REAL,
+    InterestRate REAL,
     CreatedBy INT,
     CreatedOn DATETIME
 );
@@ -211,23 +213,23 @@ CREATE TABLE d_Fd (
     DepositSchemeId INT,
     DepositDate DATETIME,
     DepositPeriod INT,
-    DepositAmount DECIMAL(18,4),
-    InterestRate DECIMAL(18,4),
+    DepositAmount REAL,
+    InterestRate REAL,
     MaturityDate DATETIME,
-    MaturityAmount DECIMAL(18,4),
+    MaturityAmount REAL,
     MaturityIntimation BIT,
     LienNotation BIT,
-    TDSAmount DECIMAL(18,4)
+    TDSAmount REAL
 );
 CREATE TABLE d_Rd (
     AccountId INT,
     SchemeCodeId INT,
     DepositPeriod INT,
-    InstallmentAmount DECIMAL(18,4),
+    InstallmentAmount REAL,
     InstallmentFreeqency INT,
-    InterestRate DECIMAL(18,4),
+    InterestRate REAL,
     MaturityDate DATETIME,
-    MaturityAmount DECIMAL(18,4)
+    MaturityAmount REAL
 );
 CREATE TABLE g_AccountHead (
     AccountHeadId INTEGER PRIMARY KEY,
@@ -273,7 +275,7 @@ CREATE TABLE x_Transaction (
     ChequeNumber INT,
     ChequeDate DATETIME,
     ChequePaidTo NVARCHAR(200),
-    TransactionAmount DECIMAL(18,4),
+    TransactionAmount REAL,
     Source INT,
     SlipNumber NVARCHAR(200),
     InstrumentTypeId INT,
@@ -293,7 +295,7 @@ CREATE TABLE x_TransactionAnyWhere (
     InstrumentTypeId INT,
     InstrumentNo INT,
     InstrumentDate DATETIME,
-    TransactionAmount DECIMAL(18,4),
+    TransactionAmount REAL,
     TokenNo INT,
     PassFlag INT,
     PassedBy INT

@@ -169,8 +169,8 @@ Partial Public Class SqlStoredProcedureExecutor
                     Dim entries As DataTable = Table(tx, "select TransactionDate, TransactionType, TransactionAmount from x_Transaction where AccountId = @p0 and PassFlag = 1 and TransactionDate <= @p1", id, endDate)
                     Dim expiry As Date? = DbValue(Of Date)(account("ExpiryDate"))
                     Dim limit As Decimal = If(DbValue(Of Decimal)(account("LoanAmount")), 0D)
-                    Dim products, interest, penal As Decimal
-                    Dim rate As Decimal
+                    Dim products As Decimal = 0, interest As Decimal = 0, penal As Decimal = 0
+                    Dim rate As Decimal = 0
                     Dim day As Date = startDate.Value.Date
                     While day <= endDate.Value.Date
                         Dim balance As Decimal = 0

@@ -199,9 +199,10 @@ Public Class LoanAccountTests
         Assert.Equal("Invalid interest calculation method.", invalid.InnerException.Message)
     End Sub
 
-    Private Function DisbursedLoan(ByVal head As Integer, ByVal amount As Decimal) As Integer
+    Private Function DisbursedLoan(ByVal head As Integer, ByVal amount As Decimal, Optional ByVal rate As Decimal = 12) As Integer
         Dim opened As LoanAccount = NewLoan(head)
         opened.Loan.LoanAmount = 50000
+        opened.LoanInterestHistory.InterestRate = rate
         opened.OpenNewAccount()
         Dim accountId As Integer = opened.AccountDetails.AccountId
         Dim disbursement As Integer? = Transaction.SaveTransaction(New x_Transaction With {.OrgElementId = 1, .AccountHeadId = head, .AccountId = accountId, .TransactionDate = #1/1/2026#,
@@ -233,11 +234,16 @@ Public Class LoanAccountTests
     <Fact>
     Public Sub InterestPostingDebitsEachLoanOfTheHead()
         Dim accountId As Integer = DisbursedLoan(LoanHead, 100000)
+        Dim sameRate As Integer = DisbursedLoan(LoanHead, 100000)
+        Dim fractionalRate As Integer = DisbursedLoan(LoanHead, 60000, 10.75D)
         Dim posted As DataSet = LoanAccount.LoanInterestPosting(LoanHead, 1, #1/1/2026#, #1/31/2026#, Officer)
         Dim interest As x_Transaction = Transaction.GetTransaction(posted.Tables(0).Rows(0)("TransactionId"))
         Assert.Equal(1019.18D, interest.TransactionAmount)
         Assert.Equal(1, interest.PassFlag)
+        ' Each loan gets its own interest; 10.75 is read with its fraction among whole-number rates.
         Assert.Equal(-101019.18D, b_AccountDalc.RetrieveByKey(accountId).Balance)
+        Assert.Equal(-101019.18D, b_AccountDalc.RetrieveByKey(sameRate).Balance)
+        Assert.Equal(-60547.81D, b_AccountDalc.RetrieveByKey(fractionalRate).Balance)
     End Sub
 
     <Fact>

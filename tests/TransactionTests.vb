@@ -87,15 +87,17 @@ Public Class TransactionTests
     <Fact>
     Public Sub PassingMovesTheBalanceOnce()
         Dim deposit As Integer? = Transaction.SaveTransaction(Entry(_first, Enumerations.eTransactionType.Credit, 500), Nothing)
-        Dim withdrawal As Integer? = Transaction.SaveTransaction(Entry(_first, Enumerations.eTransactionType.Debit, 120), Nothing)
+        Dim withdrawal As Integer? = Transaction.SaveTransaction(Entry(_first, Enumerations.eTransactionType.Debit, 120.3D), Nothing)
+        ' Whole-number amounts outnumber the fractional one; it still moves the balance exactly.
+        Transaction.SaveTransaction(Entry(_second, Enumerations.eTransactionType.Credit, 40), Nothing)
         Assert.Equal("Same user can not pass transaction.", Assert.Throws(Of ApplicationException)(Sub() Transaction.PassTransaction(deposit, Clerk, Nothing)).Message)
         Transaction.PassTransaction(deposit, Officer, Nothing)
         Transaction.PassTransaction(withdrawal, Officer, Nothing)
-        Assert.Equal(380D, Balance(_first))
+        Assert.Equal(379.7D, Balance(_first))
         Assert.Equal(0D, Transaction.GetUnPassedTransactionAmount(_first, Enumerations.eTransactionType.Credit))
         Assert.Throws(Of ApplicationException)(Sub() Transaction.PassTransaction(deposit, Officer, Nothing))
         Assert.Throws(Of ApplicationException)(Sub() Transaction.PassTransaction(999, Officer, Nothing))
-        Assert.Equal(380D, Balance(_first))
+        Assert.Equal(379.7D, Balance(_first))
     End Sub
 
     <Fact>
@@ -126,8 +128,9 @@ Public Class TransactionTests
     Public Sub DeletingWithTheUserLevelCheck()
         Dim own As Integer? = Transaction.SaveTransaction(Entry(_first, Enumerations.eTransactionType.Credit, 10), Nothing)
         Dim clerks As Integer? = Transaction.SaveTransaction(Entry(_first, Enumerations.eTransactionType.Credit, 20), Nothing)
-        b_CodeDalc.Insert(New b_Code With {.CodeId = 52, .MainCode = "UL", .SubCode = "3", .Description = "Officer"})
-        b_CodeDalc.Insert(New b_Code With {.CodeId = 54, .MainCode = "UL", .SubCode = "1", .Description = "Clerk"})
+        ' Levels compare as numbers: the clerk's 2 is below the officer's 10.
+        b_CodeDalc.Insert(New b_Code With {.CodeId = 52, .MainCode = "UL", .SubCode = "10", .Description = "Officer"})
+        b_CodeDalc.Insert(New b_Code With {.CodeId = 54, .MainCode = "UL", .SubCode = "2", .Description = "Clerk"})
 
         Assert.False(Transaction.DeleteTransaction(False, 52, 1, clerks, Officer))
         ' No delete mode: passes without deleting.
