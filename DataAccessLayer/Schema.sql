@@ -311,6 +311,7 @@ CREATE TABLE b_OldValues (
     LogId NVARCHAR(36),
     AccountId INT,
     TableName NVARCHAR(200),
+    RowKey INT,
     ColumnName NVARCHAR(200),
     OldValue NVARCHAR(200)
 );

@@ -17,32 +17,41 @@ Partial Public Class SqlStoredProcedureExecutor
         returnValue = 0
     End Sub
 
-    ''' <summary>Keeps the account's current b_Account and b_Client values under a new log id.</summary>
+    ''' <summary>Keeps the current values of every record of the account under a new log id.</summary>
     Public Shared Sub pr_b_LogOldValues(ByVal transaction As DbTransaction, ByRef returnValue As Integer, ByVal accountId As Integer?, ByRef logId As Guid?, Optional ByVal debug As Boolean? = False)
         Dim id As Guid = Guid.NewGuid()
         InTransaction(transaction, Nothing,
             Sub(tx)
                 For Each kept As KeyValuePair(Of String, String) In CurrentValues(tx, accountId)
                     Dim names As String() = kept.Key.Split("."c)
-                    Scalar(tx, "insert into b_OldValues (LogId, AccountId, TableName, ColumnName, OldValue) values (@p0, @p1, @p2, @p3, @p4)", id.ToString(), accountId, names(0), names(1), kept.Value)
+                    Scalar(tx, "insert into b_OldValues (LogId, AccountId, TableName, RowKey, ColumnName, OldValue) values (@p0, @p1, @p2, @p3, @p4, @p5)", id.ToString(), accountId, names(0), names(1), names(2), kept.Value)
                 Next
             End Sub)
         logId = id
         returnValue = 0
     End Sub
 
-    ''' <summary>Logs each kept value that now differs, then drops what was kept.</summary>
+    ''' <summary>
+    ''' Logs each kept value that now differs, then drops what was kept. A row added logs its values
+    ''' with an empty old value, a row removed its old values with an empty new one.
+    ''' </summary>
     Public Shared Sub pr_b_logModification(ByVal transaction As DbTransaction, ByRef returnValue As Integer, ByVal accountId As Integer?, ByVal logId As Guid?, ByVal enteredBy As Integer?, ByVal transactionDate As Date?, Optional ByVal debug As Boolean? = False)
         InTransaction(transaction, Nothing,
             Sub(tx)
                 Dim current As Dictionary(Of String, String) = CurrentValues(tx, accountId)
-                For Each row As DataRow In Table(tx, "select TableName, ColumnName, OldValue from b_OldValues where LogId = @p0", logId.ToString()).Rows
-                    Dim oldValue As String = If(IsDBNull(row("OldValue")), Nothing, CStr(row("OldValue")))
+                Dim kept As New Dictionary(Of String, String)
+                For Each row As DataRow In Table(tx, "select TableName, RowKey, ColumnName, OldValue from b_OldValues where LogId = @p0", logId.ToString()).Rows
+                    kept(String.Join(".", row("TableName"), row("RowKey"), row("ColumnName"))) = If(IsDBNull(row("OldValue")), Nothing, CStr(row("OldValue")))
+                Next
+                For Each key As String In kept.Keys.Union(current.Keys)
+                    Dim oldValue As String = Nothing
                     Dim newValue As String = Nothing
-                    current.TryGetValue(row("TableName") & "." & row("ColumnName"), newValue)
+                    kept.TryGetValue(key, oldValue)
+                    current.TryGetValue(key, newValue)
                     If Not String.Equals(oldValue, newValue) Then
+                        Dim names As String() = key.Split("."c)
                         Scalar(tx, "insert into b_ModificationLog (AccountId, TableName, ColumnName, OldValue, NewValue, AcceptRejectFlag, EnteredBy, TransactionDate) values (@p0, @p1, @p2, @p3, @p4, 0, @p5, @p6)",
-                               accountId, row("TableName"), row("ColumnName"), oldValue, newValue, enteredBy, transactionDate)
+                               accountId, names(0), names(2), oldValue, newValue, enteredBy, transactionDate)
                     End If
                 Next
                 Scalar(tx, "delete from b_OldValues where LogId = @p0", logId.ToString())
@@ -50,17 +59,40 @@ Partial Public Class SqlStoredProcedureExecutor
         returnValue = 0
     End Sub
 
-    ''' <summary>"table.column" to value text for the account's b_Account row and its client's b_Client row.</summary>
+    ''' <summary>The account's records: each table with what ties its rows to the account (@p0).</summary>
+    Private Shared ReadOnly AccountRecords As String()() = {
+        New String() {"b_Account", "AccountId = @p0"}, New String() {"b_Client", "ClientId = (select ClientId from b_Account where AccountId = @p0)"},
+        New String() {"b_Joint", "AccountId = @p0"}, New String() {"b_Nominee", "AccountId = @p0"}, New String() {"b_SpecialInstruction", "AccountId = @p0"},
+        New String() {"b_AccountSocietyMapping", "AccountId = @p0"}, New String() {"b_Agent", "AccountId = @p0"}, New String() {"d_Fd", "AccountId = @p0"},
+        New String() {"d_Rd", "AccountId = @p0"}, New String() {"c_Loan", "AccountId = @p0"}, New String() {"c_Guarantor", "AccountId = @p0"},
+        New String() {"c_Insurance", "AccountId = @p0"}, New String() {"c_LoanEmployerDetail", "AccountId = @p0"}, New String() {"c_GoldDetails", "AccountId = @p0"},
+        New String() {"c_StockDetails", "AccountId = @p0"}, New String() {"c_OtherSecurity", "AccountId = @p0"}, New String() {"c_LoanNscDetail", "AccountId = @p0"},
+        New String() {"c_Subsidy", "AccountId = @p0"}, New String() {"c_DisbursementSchedule", "AccountId = @p0"}, New String() {"c_CCAddLimit", "AccountId = @p0"},
+        New String() {"c_CCRenewalHistory", "AccountId = @p0"}, New String() {"c_LoanInterestHistory", "AccountId = @p0"}, New String() {"c_FdLienInfo", "LoanAccountId = @p0"}}
+
+    ''' <summary>
+    ''' "table.row.column" to value text for the account's records and the b_Address rows that they
+    ''' name; a row is known by its table's key, its rowid.
+    ''' </summary>
     Private Shared Function CurrentValues(ByVal transaction As DbTransaction, ByVal accountId As Integer?) As Dictionary(Of String, String)
         Dim values As New Dictionary(Of String, String)
-        Dim account As DataTable = Table(transaction, "select * from b_Account where AccountId = @p0", accountId)
-        If account.Rows.Count = 0 Then Return values
-        Dim client As DataTable = Table(transaction, "select * from b_Client where ClientId = @p0", account.Rows(0)("ClientId"))
-        For Each kept As DataTable In {account, client}
-            If kept.Rows.Count = 0 Then Continue For
-            For Each column As DataColumn In kept.Columns
-                Dim value As Object = kept.Rows(0)(column)
-                values(If(kept Is account, "b_Account", "b_Client") & "." & column.ColumnName) = If(IsDBNull(value), Nothing, Convert.ToString(value, CultureInfo.InvariantCulture))
+        Dim records As List(Of KeyValuePair(Of String, DataTable)) = AccountRecords.Select(Function(r) New KeyValuePair(Of String, DataTable)(r(0), Table(transaction, String.Format("select rowid as RowKey, * from {0} where {1}", r(0), r(1)), accountId))).ToList()
+        Dim addressIds As New List(Of Object)
+        For Each record As KeyValuePair(Of String, DataTable) In records
+            For Each column As String In {"AddressId", "GuardianAddressId", "OccupationAddressId"}
+                If record.Value.Columns.Contains(column) Then addressIds.AddRange(record.Value.Rows.Cast(Of DataRow)().Select(Function(row) row(column)).Where(Function(a) Not IsDBNull(a)))
+            Next
+        Next
+        For Each addressId As Object In addressIds.Distinct().ToList()
+            records.Add(New KeyValuePair(Of String, DataTable)("b_Address", Table(transaction, "select rowid as RowKey, * from b_Address where AddressId = @p0", addressId)))
+        Next
+        For Each record As KeyValuePair(Of String, DataTable) In records
+            For Each row As DataRow In record.Value.Rows
+                For Each column As DataColumn In record.Value.Columns
+                    If column.Ordinal = 0 Then Continue For
+                    Dim value As Object = row(column)
+                    values(String.Join(".", record.Key, row(0), column.ColumnName)) = If(IsDBNull(value), Nothing, Convert.ToString(value, CultureInfo.InvariantCulture))
+                Next
             Next
         Next
         Return values

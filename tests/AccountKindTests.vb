@@ -35,6 +35,11 @@ Public Class AccountKindTests
         modified.GetAccountDetails(accountId)
         Assert.Equal({"New Joint Street", "Second Joint"}, modified.JointDetails.Select(Function(j) j.Address.AddressLine1).ToArray())
         Assert.Equal("K", Logged(accountId, "Name2").NewValue)
+        ' The joint's changed address, and the added joint with its address.
+        Dim log As List(Of b_ModificationLog) = b_ModificationLogDalc.Retrieve(String.Format("AccountId = {0}", accountId))
+        Assert.Contains(log, Function(l) l.TableName = "b_Address" AndAlso l.OldValue = "Joint Street" AndAlso l.NewValue = "New Joint Street")
+        Assert.Contains(log, Function(l) l.TableName = "b_Address" AndAlso l.OldValue Is Nothing AndAlso l.NewValue = "Second Joint")
+        Assert.Contains(log, Function(l) l.TableName = "b_Joint" AndAlso l.ColumnName = "JointId" AndAlso l.OldValue Is Nothing AndAlso l.NewValue = CStr(modified.JointDetails(1).JointId))
 
         StandardAccount.DeleteJoint(modified.JointDetails(1).JointId)
         Assert.Equal(1L, Rows("b_Joint", accountId))
@@ -147,6 +152,8 @@ Public Class AccountKindTests
         modified.GetAccountDetails(accountId)
         Assert.Equal(107500D, modified.Fd.MaturityAmount)
         Assert.Equal("FDPAN", Logged(accountId, "Pan").NewValue)
+        Dim maturity As b_ModificationLog = Logged(accountId, "MaturityAmount")
+        Assert.Equal({"d_Fd", "107000", "107500"}, {maturity.TableName, maturity.OldValue, maturity.NewValue})
         modified.DeleteAccount(accountId)
         Assert.Equal(0L, Rows("d_Fd", accountId))
     End Sub
