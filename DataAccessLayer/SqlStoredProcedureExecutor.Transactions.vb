@@ -6,9 +6,10 @@ Partial Public Class SqlStoredProcedureExecutor
 
     ''' <summary>
     ''' With a batch number and no account, passes every unpassed transaction of the batch, the
-    ''' placeholder's EnteredBy being the passing officer. Otherwise saves the transaction, and the
-    ''' contra entry when a contra account is given, in one batch numbered after the first entry;
-    ''' doPass passes both.
+    ''' placeholder's EnteredBy being the passing officer. With a transactionId, updates that unpassed
+    ''' transaction and gives no new number. Otherwise saves the transaction, and the contra entry
+    ''' when a contra account is given, in one batch numbered after the first entry; doPass passes
+    ''' what it saves.
     ''' </summary>
     Public Shared Function pr_x_transaction(ByVal transaction As DbTransaction, ByRef returnValue As Integer, ByVal batchNumber As Integer?, ByVal transactionId As Integer?, ByVal orgElementId As Integer?, ByVal accountHeadId As Integer?, ByVal accountId As Integer?, ByVal tokenNumber As Integer?, ByVal transactionDate As Date?, ByVal transactionType As Integer?, ByVal modeOfTransactionCode As Integer?, ByVal transactionDescriptionId As Integer?, ByVal remarks As String, ByVal enteredBy As Integer?, ByVal chequeNumber As Integer?, ByVal chequeDate As Date?, ByVal chequePaidTo As String, ByVal transactionAmount As Decimal?, ByVal source As Integer?, ByVal passFlag As Integer?, ByVal contraAccountHeadId As Integer?, ByVal contraAccountId As Integer?, ByVal contraTransactionType As Integer?, ByVal contraTransactionDescriptionId As Integer?, ByVal contraRemarks As String, ByVal slipNumber As String, ByVal doCashierTransaction As Boolean?, ByVal doCheckBalance As Boolean?, ByVal doPass As Boolean?, ByRef newTransactionNumber As Integer?, ByRef newContraTransactionNumber As Integer?, ByVal isInTransaction As Boolean?, ByVal bankId As Integer?, ByVal branchId As Integer?, ByVal instrumentTypeId As Integer?, ByVal instrumentId As Integer?, ByVal otherReceivableId As Integer?, ByVal contraOtherReceivableId As Integer?, ByVal agentClientId As Integer?, ByVal denominationXml As String, ByVal macAddress As String, ByRef errorMessage As String, Optional ByVal debug As Boolean? = False) As DataSet
         Dim refusal As String = Nothing
@@ -33,6 +34,13 @@ Partial Public Class SqlStoredProcedureExecutor
                     .TransactionDescriptionId = transactionDescriptionId, .Remarks = remarks, .EnteredBy = enteredBy, .PassFlag = If(passFlag, 0), .ChequeNumber = chequeNumber,
                     .ChequeDate = chequeDate, .ChequePaidTo = chequePaidTo, .TransactionAmount = transactionAmount, .Source = source, .SlipNumber = slipNumber,
                     .InstrumentTypeId = instrumentTypeId, .InstrumentId = instrumentId, .OtherReceivableId = otherReceivableId, .AgentClientId = agentClientId}
+                If transactionId.HasValue Then
+                    If FindUnpassed(tx, transactionId, refusal) Is Nothing Then Return
+                    entry.TransactionId = transactionId
+                    x_TransactionDalc.Update(entry, tx)
+                    If doPass Then Pass(tx, transactionId.Value, enteredBy)
+                    Return
+                End If
                 newId = Save(tx, entry)
                 If contraAccountId.HasValue Then
                     entry.AccountHeadId = contraAccountHeadId
@@ -92,12 +100,9 @@ Partial Public Class SqlStoredProcedureExecutor
         returnValue = 0
         InTransaction(transaction, Nothing,
             Sub(tx)
-                Dim found As DataTable = Table(tx, "select PassFlag, EnteredBy from x_Transaction where TransactionId = @p0", transactionNumber)
-                If found.Rows.Count = 0 Then
-                    refusal = String.Format("Transaction {0} does not exist.", transactionNumber)
-                ElseIf CInt(found.Rows(0)("PassFlag")) = 1 Then
-                    refusal = String.Format("Transaction {0} is already passed.", transactionNumber)
-                ElseIf Object.Equals(DbValue(Of Integer)(found.Rows(0)("EnteredBy")), passingOfficer) Then
+                Dim found As DataRow = FindUnpassed(tx, transactionNumber, refusal)
+                If found Is Nothing Then Return
+                If Object.Equals(DbValue(Of Integer)(found("EnteredBy")), passingOfficer) Then
                     refusal = "Same user can not pass transaction."
                 Else
                     Pass(tx, transactionNumber.Value, passingOfficer)
@@ -107,8 +112,8 @@ Partial Public Class SqlStoredProcedureExecutor
     End Sub
 
     ''' <summary>
-    ''' Deletes an unpassed transaction with the contra entry of its batch, or every unpassed
-    ''' transaction of a batch. A passed transaction is refused.
+    ''' Deletes an unpassed transaction with the rest of its own batch, so a transfer goes whole by
+    ''' either entry, or every unpassed transaction of a batch. A passed transaction is refused.
     ''' </summary>
     Public Shared Sub pr_x_deleteTransaction(ByVal transaction As DbTransaction, ByRef returnValue As Integer, ByVal batchNumber As Integer?, ByVal transactionNumber As Integer?, ByVal userId As Integer?, ByVal doDeleteFromLinked As Boolean?, ByRef errorMessage As String, Optional ByVal debug As Boolean? = False)
         Dim refusal As String = Nothing
@@ -116,14 +121,8 @@ Partial Public Class SqlStoredProcedureExecutor
         InTransaction(transaction, Nothing,
             Sub(tx)
                 If transactionNumber.HasValue Then
-                    Dim found As DataTable = Table(tx, "select PassFlag from x_Transaction where TransactionId = @p0", transactionNumber)
-                    If found.Rows.Count = 0 Then
-                        refusal = String.Format("Transaction {0} does not exist.", transactionNumber)
-                    ElseIf CInt(found.Rows(0)("PassFlag")) = 1 Then
-                        refusal = String.Format("Transaction {0} is passed, it can not be deleted.", transactionNumber)
-                    Else
-                        Scalar(tx, "delete from x_Transaction where PassFlag = 0 and (TransactionId = @p0 or BatchNumber = @p0)", transactionNumber)
-                    End If
+                    Dim found As DataRow = FindUnpassed(tx, transactionNumber, refusal)
+                    If found IsNot Nothing Then Scalar(tx, "delete from x_Transaction where PassFlag = 0 and (TransactionId = @p0 or BatchNumber = @p1)", transactionNumber, found("BatchNumber"))
                 Else
                     Scalar(tx, "delete from x_Transaction where PassFlag = 0 and BatchNumber = @p0", batchNumber)
                 End If
@@ -167,6 +166,19 @@ Partial Public Class SqlStoredProcedureExecutor
 
     Private Shared Function AccountExists(ByVal transaction As DbTransaction, ByVal accountId As Integer?) As Boolean
         Return CInt(Scalar(transaction, "select count(*) from b_Account where AccountId = @p0", accountId)) > 0
+    End Function
+
+    ''' <summary>The unpassed transaction's row; Nothing, with the refusal, when it is unknown or passed.</summary>
+    Private Shared Function FindUnpassed(ByVal transaction As DbTransaction, ByVal transactionId As Integer?, ByRef refusal As String) As DataRow
+        Dim found As DataTable = Table(transaction, "select PassFlag, EnteredBy, BatchNumber from x_Transaction where TransactionId = @p0", transactionId)
+        If found.Rows.Count = 0 Then
+            refusal = String.Format("Transaction {0} does not exist.", transactionId)
+        ElseIf CInt(found.Rows(0)("PassFlag")) = 1 Then
+            refusal = String.Format("Transaction {0} is already passed.", transactionId)
+        Else
+            Return found.Rows(0)
+        End If
+        Return Nothing
     End Function
 
     ''' <summary>Inserts the entry; a batch number not given is the entry's own number.</summary>

@@ -39,7 +39,13 @@ Public Class TransactionTests
         Assert.Equal(0, saved.PassFlag)
         Assert.True(Transaction.IsAccountHavingTransactions(_first))
         Assert.False(Transaction.IsAccountHavingTransactions(_second))
-        Assert.Equal(750D, Transaction.GetUnPassedTransactionAmount(_first, Enumerations.eTransactionType.Credit))
+        ' A model that holds its TransactionId edits that unpassed row.
+        saved.TransactionAmount = 550
+        Assert.Equal(deposit, Transaction.SaveTransaction(saved, Nothing))
+        Assert.Equal(3, x_TransactionDalc.Retrieve("1=1").Count)
+        saved.TransactionId = 99
+        Assert.Equal("Transaction 99 does not exist.", Assert.Throws(Of ApplicationException)(Function() Transaction.SaveTransaction(saved, Nothing)).Message)
+        Assert.Equal(800D, Transaction.GetUnPassedTransactionAmount(_first, Enumerations.eTransactionType.Credit))
         Assert.Equal(100D, Transaction.GetUnPassedTransactionAmount(_first, Enumerations.eTransactionType.Debit, "Branch"))
         Assert.Equal(0D, Balance(_first))
         ' An account with transactions can no longer be deleted.
@@ -104,8 +110,9 @@ Public Class TransactionTests
     Public Sub UnpassedTransactionsAndBatchesCanBeDeleted()
         Dim contra As Integer?
         Dim transfer As Integer? = Transaction.SaveTransaferTransaction(Entry(_first, Enumerations.eTransactionType.Debit, 200), SavingHead, _second, 0, 101, Nothing, contra, Nothing, Nothing)
-        Transaction.DeleteTransaction(transfer, Clerk)
-        Assert.Null(Transaction.GetTransaction(contra))
+        ' Deleting either entry of a transfer deletes both.
+        Transaction.DeleteTransaction(contra, Clerk)
+        Assert.Null(Transaction.GetTransaction(transfer))
 
         Dim batch As Integer? = Transaction.SaveTransaferTransaction(Entry(_first, Enumerations.eTransactionType.Debit, 70), SavingHead, _second, 0, 101, Nothing, contra, Nothing, Nothing)
         Using connection As DbConnection = New Database("Branch").CreateConnection()
