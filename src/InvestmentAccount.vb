@@ -53,7 +53,7 @@ Public NotInheritable Class InvestmentAccount
     Public Function ModifyAccount(ByVal transaction As DbTransaction) As Boolean
         Try
             ApplyBussinessLogic()
-            MyBase.ModifyAccount()
+            MyBase.ModifyAccount(transaction)
             ' Passed by reference so pr_b_LogOldValues can set it. The same value is then
             ' passed to LogModifications.
             Dim guid As Guid?

@@ -1602,7 +1602,7 @@ Public Class LoanAccount
         Try
             ' Returns Nothing when no scheme row is found, and also when the row has no
             ' compounding frequency (the function's default value).
-            Dim schemeDetail As List(Of p_SchemeDetails) = p_SchemeDetailsDalc.Retrieve(String.Format("SchemeId = {0}", Loan.LoanSchemeId))
+            Dim schemeDetail As List(Of p_SchemeDetails) = p_SchemeDetailsDalc.Retrieve(String.Format("SchemeId = {0}", loanSchemeId))
             If schemeDetail.Count > 0 Then
                 If schemeDetail(0).InterestCompoundingFrequencyId IsNot Nothing Then
                     Return CShort(schemeDetail(0).InterestCompoundingFrequencyId)

@@ -387,7 +387,7 @@ Partial Public Class SavingAccount
         Dim db As Database = New Database(connectionString)
         Try
             ' Same rule as the overload above.
-            Dim chequeBook As List(Of x_ChequeBook) = x_ChequeBookDalc.Retrieve(String.Format("accountId = {0}", accountId & " and Passedby is not null"))
+            Dim chequeBook As List(Of x_ChequeBook) = x_ChequeBookDalc.Retrieve(String.Format("accountId = {0}", accountId & " and Passedby is not null"), connectionString)
             If chequeBook.Count = 0 Then
                 Return False
             Else

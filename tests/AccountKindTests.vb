@@ -75,6 +75,7 @@ Public Class AccountKindTests
         Assert.True(SavingAccount.IsChequeBookIssued(accountId, chequeBookId))
         Assert.Equal(71, chequeBookId)
         Assert.True(SavingAccount.IsChequeBookIssued(accountId, chequeBookId, ""))
+        Assert.False(SavingAccount.IsChequeBookIssued(accountId, chequeBookId, "OtherBranch"))
 
         SavingAccount.DeleteNominee(modified.Nominees(1).NomineeId)
         Assert.Equal(1L, Rows("b_Nominee", accountId))
@@ -207,6 +208,8 @@ Public Class AccountKindTests
         Assert.Equal(500000D, loaded.Fd.DepositAmount)
         loaded.Fd.InterestRate = 8.25D
         loaded.AccountDetails.CategoryCode = 5
+        RolledBack(Sub(tx) loaded.ModifyAccount(tx))
+        Assert.Equal(1, b_AccountDalc.RetrieveByKey(accountId).CategoryCode)
         loaded.ModifyAccount()
         Dim modified As New InvestmentAccount
         modified.GetAccountDetails(accountId)

@@ -290,7 +290,7 @@ Public Class LoanAccountTests
         Assert.Equal(12D, New LoanAccount().GetApplicableInterestRate(accountId, #3/15/2026#))
         Assert.Equal(11D, New LoanAccount().GetApplicableInterestRate(accountId, #7/1/2026#))
         Assert.Equal(13D, New LoanAccount().GetApplicableInterestRate(accountId, #2/1/2027#))
-        Assert.Equal(CShort(72), Load(accountId).GetInterestCompoundingFrequency(1))
+        Assert.Equal(CShort(72), New LoanAccount().GetInterestCompoundingFrequency(1))
     End Sub
 
     <Fact>

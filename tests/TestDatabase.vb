@@ -44,6 +44,17 @@ Public MustInherit Class TestDatabase
         End Using
     End Sub
 
+    ''' <summary>Runs work in a transaction on the branch database, then rolls it back.</summary>
+    Protected Shared Sub RolledBack(ByVal work As Action(Of DbTransaction))
+        Using connection As DbConnection = New Database("Branch").CreateConnection()
+            connection.Open()
+            Using tx As DbTransaction = connection.BeginTransaction()
+                work(tx)
+                tx.Rollback()
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>A general account of a new client, open (status 8), entered by the clerk.</summary>
     Protected Shared Function NewGeneralAccount(Optional ByVal name As String = "Asha") As GeneralAccount
         Return Fill(New GeneralAccount, name)

@@ -66,6 +66,9 @@ Public Class TransactionTests
 
         Dim missing = Assert.Throws(Of ApplicationException)(Sub() Transaction.SaveTransaction(Nothing, Nothing, "0012SB000009", Nothing, Nothing, 300D, 102, "S1", "cash", Clerk, number, False, Nothing, True, ledger, Nothing, instrumentType, message, False, Nothing))
         Assert.Equal("Account 0012SB000009 does not exist.", missing.Message)
+        ' The named branch holds no such account.
+        Dim elsewhere = Assert.Throws(Of ApplicationException)(Sub() Transaction.SaveTransaction(Nothing, Nothing, "0012SB000002", Nothing, Nothing, 300D, 102, "S1", "cash", Clerk, number, False, Nothing, True, ledger, Nothing, instrumentType, message, False, "OtherBranch"))
+        Assert.Equal("Account 0012SB000002 does not exist.", elsewhere.Message)
     End Sub
 
     <Fact>
@@ -115,12 +118,7 @@ Public Class TransactionTests
         Assert.Null(Transaction.GetTransaction(transfer))
 
         Dim batch As Integer? = Transaction.SaveTransaferTransaction(Entry(_first, Enumerations.eTransactionType.Debit, 70), SavingHead, _second, 0, 101, Nothing, contra, Nothing, Nothing)
-        Using connection As DbConnection = New Database("Branch").CreateConnection()
-            connection.Open()
-            Dim tx As DbTransaction = connection.BeginTransaction()
-            Transaction.DeleteBatchTransaction(batch, Clerk, tx)
-            tx.Rollback()
-        End Using
+        RolledBack(Sub(tx) Transaction.DeleteBatchTransaction(batch, Clerk, tx))
         Assert.NotNull(Transaction.GetTransaction(contra))
         Transaction.DeleteBatchTransaction(batch, Clerk)
         Assert.False(Transaction.IsAccountHavingTransactions(_second))
