@@ -16,8 +16,14 @@ Public Class Dalc(Of T As New)
     Private Shared ReadOnly Table As String = GetType(T).Name
 
     Public Shared Function Retrieve(ByVal criteria As String, Optional ByVal connectionStringName As String = Nothing) As List(Of T)
+        Return Retrieve(criteria, connectionStringName, New Object() {})
+    End Function
+
+    ''' <summary>Criteria with @p0, @p1… taken from values.</summary>
+    Friend Shared Function Retrieve(ByVal criteria As String, ByVal connectionStringName As String, ByVal values As Object()) As List(Of T)
         Return Run(String.Format("select * from {0} where {1}", Table, criteria), Nothing,
             Function(command)
+                SqlStoredProcedureExecutor.AddValues(command, values)
                 Dim result As New List(Of T)
                 Using reader As DbDataReader = command.ExecuteReader()
                     Dim columns As PropertyInfo() = Enumerable.Range(0, reader.FieldCount).Select(Function(i) GetType(T).GetProperty(reader.GetName(i), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)).ToArray()
@@ -37,7 +43,7 @@ Public Class Dalc(Of T As New)
 
     ''' <summary>Nothing when no row has the key.</summary>
     Public Shared Function RetrieveByKey(ByVal id As Object) As T
-        Dim list As List(Of T) = Retrieve(String.Format("{0} = {1}", Key.Name, CInt(id)))
+        Dim list As List(Of T) = Retrieve(Key.Name & " = @p0", Nothing, {CInt(id)})
         Return If(list.Count > 0, list(0), Nothing)
     End Function
 

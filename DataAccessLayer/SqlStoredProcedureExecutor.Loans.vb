@@ -58,7 +58,7 @@ Partial Public Class SqlStoredProcedureExecutor
         If saveEMIChart Then
             InTransaction(transaction, Nothing,
                 Sub(tx)
-                    c_RepaymentScheduleDalc.Delete(String.Format("AccountId = {0}", CInt(accountId)), tx)
+                    Scalar(tx, "delete from c_RepaymentSchedule where AccountId = @p0", accountId)
                     For Each row As DataRow In chart.Rows
                         c_RepaymentScheduleDalc.Insert(New c_RepaymentSchedule With {.AccountId = accountId, .CurrentInstallmentNumber = row(0), .TotalInstallments = count,
                             .ExpectedDate = Date.ParseExact(CStr(row(1)), "MM-dd-yyyy", CultureInfo.InvariantCulture), .EMI = row(2), .ExpectedBalance = row(3),
@@ -115,7 +115,7 @@ Partial Public Class SqlStoredProcedureExecutor
             errorMessage = String.Format("Repayment schedule {0} does not exist.", repaymentScheduleId)
             Return Nothing
         End If
-        Dim schedule As List(Of c_RepaymentSchedule) = c_RepaymentScheduleDalc.Retrieve(String.Format("AccountId = {0} order by CurrentInstallmentNumber", changed.AccountId))
+        Dim schedule As List(Of c_RepaymentSchedule) = c_RepaymentScheduleDalc.Retrieve("AccountId = @p0 order by CurrentInstallmentNumber", Nothing, {changed.AccountId})
         Dim at As Integer = schedule.FindIndex(Function(s) s.RepaymentScheduleId = repaymentScheduleId)
         Dim balance As Decimal = If(at = 0, changed.ExpectedBalance.Value + changed.EMI.Value - changed.ExpectedInterestAmount.Value, schedule(at - 1).ExpectedBalance.Value)
         InTransaction(Nothing, Nothing,

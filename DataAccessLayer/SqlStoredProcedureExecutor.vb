@@ -162,14 +162,19 @@ Partial Public Class SqlStoredProcedureExecutor
         Dim command As DbCommand = transaction.Connection.CreateCommand()
         command.Transaction = transaction
         command.CommandText = sql
+        AddValues(command, values)
+        Return command
+    End Function
+
+    ''' <summary>Gives the command @p0, @p1… from values.</summary>
+    Friend Shared Sub AddValues(ByVal command As DbCommand, ByVal values As Object())
         For i As Integer = 0 To values.Length - 1
             Dim parameter As DbParameter = command.CreateParameter()
             parameter.ParameterName = "@p" & i
             parameter.Value = If(values(i), DBNull.Value)
             command.Parameters.Add(parameter)
         Next
-        Return command
-    End Function
+    End Sub
 
     ''' <summary>Runs sql with @p0, @p1… taken from values and returns the first column of the first row.</summary>
     Private Shared Function Scalar(ByVal transaction As DbTransaction, ByVal sql As String, ByVal ParamArray values As Object()) As Object

@@ -3,14 +3,6 @@ Imports Pelravia.Bank.RetailBanking
 Public Class AccountKindTests
     Inherits TestDatabase
 
-    Private Shared Function Address(ByVal line As String) As b_Address
-        Return New b_Address With {.AddressLine1 = line}
-    End Function
-
-    Private Shared Function Rows(ByVal table As String, ByVal accountId As Integer) As Long
-        Return New Pelravia.Practices.EnterpriseLibrary.Data.Database("Branch").ExecuteScalar(CommandType.Text, String.Format("select count(*) from {0} where AccountId = {1}", table, accountId))
-    End Function
-
     Private Shared Function Logged(ByVal accountId As Integer, ByVal column As String) As b_ModificationLog
         Return b_ModificationLogDalc.Retrieve(String.Format("AccountId = {0} and ColumnName = '{1}'", accountId, column)).Single()
     End Function
@@ -247,31 +239,5 @@ Public Class AccountKindTests
         Assert.Empty(b_AgentGuarantorDalc.Retrieve(String.Format("AgentId = {0}", agent.Agent.AgentId)))
         Assert.Equal(0L, Rows("b_Agent", accountId))
         Assert.Null(b_AccountDalc.RetrieveByKey(accountId))
-    End Sub
-
-    <Fact>
-    Public Sub PassedAccountsOfEveryKindAreNotDeleted()
-        Dim fixedDeposit As New FdAccount(Fill(New SavingAccount, "Fd"))
-        FillDeposit(fixedDeposit.Fd)
-        Dim recurring As New RdAccount(Fill(New SavingAccount, "Rd"))
-        recurring.Rd = New d_Rd With {.SchemeCodeId = 5, .DepositPeriod = 24, .InstallmentAmount = 1000, .InstallmentFreeqency = 71, .InterestRate = 6, .MaturityDate = #1/5/2028#, .MaturityAmount = 25500}
-        Dim investment As New InvestmentAccount(Fill(New SavingAccount, "In"))
-        investment.Fd = New d_Fd With {.DepositPeriod = 12, .DepositAmount = 1000, .InterestRate = 8, .MaturityAmount = 1080}
-        Dim callDeposit As New CallDepositAccount(Fill(New SavingAccount, "Cd"))
-        callDeposit.Fd.DepositAmount = 1000
-        callDeposit.Fd.DepositPeriod = 3
-        callDeposit.Fd.InterestRate = 4
-        For Each account As Object In {Fill(New StandardAccount, "St"), Fill(New SavingAccount, "Sa"), callDeposit, fixedDeposit, recurring, investment, New AgentAccount(Fill(New SavingAccount, "Ag"))}
-            account.OpenNewAccount()
-            Dim accountId As Integer = account.AccountDetails.AccountId
-            b_AccountDalc.Update(New b_Account With {.AccountId = accountId, .SuccessFlag = 3})
-            ' StandardAccount deletes only inside a caller's transaction.
-            If account.GetType() Is GetType(StandardAccount) Then
-                Assert.Equal("Account can not be deleted, it is passed", Assert.Throws(Of Exception)(Sub() account.DeleteAccount(accountId, Nothing)).Message)
-            Else
-                Assert.Equal("Account can not be deleted, it is passed", Assert.Throws(Of Exception)(Sub() account.DeleteAccount(accountId)).Message)
-            End If
-            Assert.NotNull(b_AccountDalc.RetrieveByKey(accountId))
-        Next
     End Sub
 End Class

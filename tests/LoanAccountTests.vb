@@ -31,10 +31,6 @@ Public Class LoanAccountTests
         Return account
     End Function
 
-    Private Shared Function Address(ByVal line As String) As b_Address
-        Return New b_Address With {.AddressLine1 = line}
-    End Function
-
     <Fact>
     Public Sub TermLoanKeepsItsRecordsAndSchedule()
         Dim opened As LoanAccount = NewLoan()
@@ -90,7 +86,7 @@ Public Class LoanAccountTests
         opened.DeleteAccount(accountId)
         Assert.Null(b_AccountDalc.RetrieveByKey(accountId))
         For Each table As String In {"c_Loan", "c_Subsidy", "c_Guarantor", "c_GoldDetails", "c_Insurance", "c_OtherSecurity", "c_LoanNscDetail", "c_LoanEmployerDetail", "c_DisbursementSchedule", "c_LoanInterestHistory", "c_RepaymentSchedule"}
-            Assert.Equal(0L, New Pelravia.Practices.EnterpriseLibrary.Data.Database("Branch").ExecuteScalar(CommandType.Text, String.Format("select count(*) from {0} where AccountId = {1}", table, accountId)))
+            Assert.Equal(0L, Rows(table, accountId))
         Next
         Assert.Empty(c_FdLienInfoDalc.Retrieve(String.Format("LoanAccountId = {0}", accountId)))
     End Sub

@@ -55,6 +55,15 @@ Public MustInherit Class TestDatabase
         End Using
     End Sub
 
+    Protected Shared Function Address(ByVal line As String) As b_Address
+        Return New b_Address With {.AddressLine1 = line}
+    End Function
+
+    ''' <summary>How many rows of the table belong to the account.</summary>
+    Protected Shared Function Rows(ByVal table As String, ByVal accountId As Integer) As Long
+        Return New Database("Branch").ExecuteScalar(CommandType.Text, String.Format("select count(*) from {0} where AccountId = {1}", table, accountId))
+    End Function
+
     ''' <summary>A general account of a new client, open (status 8), entered by the clerk.</summary>
     Protected Shared Function NewGeneralAccount(Optional ByVal name As String = "Asha") As GeneralAccount
         Return Fill(New GeneralAccount, name)
