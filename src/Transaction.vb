@@ -92,7 +92,7 @@ Public Class Transaction
     Public Shared Sub SaveTransaction(ByVal transaction As System.Data.Common.DbTransaction, ByRef return_value As System.Nullable(Of Integer), ByVal account As System.String, ByVal instrumentno As System.Nullable(Of Integer), ByVal instrumentdate As System.Nullable(Of Date), ByVal amount As System.Nullable(Of Decimal), ByVal transactionDescriptionId As System.Nullable(Of Integer), ByVal slipnumber As System.String, ByVal remarks As System.String, ByVal enteredby As System.Nullable(Of Integer), ByRef out_newtransactionno As System.Nullable(Of Integer), ByVal doCashierTransaction As System.Nullable(Of Boolean), ByVal denominationXml As System.String, ByVal doPassTransaction As System.Nullable(Of Boolean), ByRef out_newLedgerid As System.Nullable(Of Integer), ByVal macAddress As System.String, ByRef instumentTypeid As System.Nullable(Of Integer), ByRef [error] As System.String, ByVal debug As System.Nullable(Of Boolean), ByVal connectionStringName As System.String)
         Try
             Dim errorNumber As Integer
-            Dim dataSet As DataSet = SqlStoredProcedureExecutor.pr_x_transactionQuick(transaction, errorNumber, account, instrumentno, instrumentdate, amount, transactionDescriptionId, slipnumber, remarks, enteredby, out_newtransactionno, doCashierTransaction, denominationXml, doPassTransaction, out_newLedgerid, macAddress, instumentTypeid, [error], False, connectionStringName)
+            Dim dataSet As DataSet = SqlStoredProcedureExecutor.pr_x_transactionQuick(transaction, errorNumber, account, instrumentno, instrumentdate, amount, transactionDescriptionId, slipnumber, remarks, enteredby, out_newtransactionno, doCashierTransaction, denominationXml, doPassTransaction, out_newLedgerid, macAddress, instumentTypeid, [error], debug, connectionStringName)
 
             ' [error] is filled by the procedure through ByRef and also goes back to the caller.
             ' It is checked before the number, so its text wins.
@@ -195,7 +195,7 @@ Public Class Transaction
                         otherTransaction.Commit()
 
                     Catch ex As Exception
-                        otherTransaction.Rollback()
+                        If otherTransaction IsNot Nothing Then otherTransaction.Rollback()
 
                         Throw ex
 
@@ -210,7 +210,7 @@ Public Class Transaction
                 transaction.Commit()
 
             Catch ex As Exception
-                transaction.Rollback()
+                If transaction IsNot Nothing Then transaction.Rollback()
 
                 Throw ex
             Finally
@@ -322,11 +322,12 @@ Public Class Transaction
         Dim users As New List(Of a_User)
         Try
             If doValidateUserCheck Then
-                ' A missing TRANSACTION_DELETE_MODE row, or a value of "0", returns True without
-                ' deleting anything here. True means the check passed, not that a row was removed.
+                ' A missing TRANSACTION_DELETE_MODE row, or a value of "0", deletes without the
+                ' user-level check. True means the transaction was deleted.
                 transactionControls = DataAccessLayer.g_BankVariablesDalc.Retrieve("Name = 'TRANSACTION_DELETE_MODE'")
 
                 If transactionControls.Count = 0 OrElse transactionControls(0).Value.Equals("0") Then
+                    Delete(Nothing, transactionNumber, userName, Nothing)
                     Return True
                 Else
                     ' userLevelId arrives as a b_Code id and is replaced by that code's SubCode.
@@ -346,19 +347,18 @@ Public Class Transaction
 
                     users = DataAccessLayer.a_UserDalc.Retrieve(whereClause.ToString())
 
-                    ' When no lower-level user exists, the method returns True without deleting.
+                    ' When no lower-level user exists, the method returns False without deleting.
                     If users.Count = 0 Then
-                        Return True
+                        Return False
                     Else
 
                         ' The retrieved transaction is dereferenced directly, so it must exist.
                         Dim enteredBy As Nullable(Of Integer) = DataAccessLayer.x_TransactionDalc.RetrieveByKey(transactionNumber).EnteredBy
 
-                        ' The comparison is done as text, and userName holds the integer id of the
-                        ' deleting user. A transaction with no EnteredBy gives "" and never
-                        ' matches, so it is deleted. False means the user's own entry was left in
+                        ' Only an entry of one of those lower-level users is deleted. False means
+                        ' the user's own entry, or one of an equal or higher level, was left in
                         ' place.
-                        If enteredBy.ToString().Equals(userName.ToString()) Then
+                        If enteredBy.ToString().Equals(userName.ToString()) OrElse Not users.Exists(Function(user) user.UserId.Equals(enteredBy)) Then
                             Return False
                         Else
                             Delete(Nothing, transactionNumber, userName, Nothing)
@@ -367,6 +367,9 @@ Public Class Transaction
                     End If
 
                 End If
+            Else
+                Delete(Nothing, transactionNumber, userName, Nothing)
+                Return True
             End If
         Catch ex As Exception
             Throw ex

@@ -131,26 +131,33 @@ Public Class TransactionTests
 
     <Fact>
     Public Sub DeletingWithTheUserLevelCheck()
-        Dim own As Integer? = Transaction.SaveTransaction(Entry(_first, Enumerations.eTransactionType.Credit, 10), Nothing)
-        Dim clerks As Integer? = Transaction.SaveTransaction(Entry(_first, Enumerations.eTransactionType.Credit, 20), Nothing)
+        Dim entries As Integer?() = Enumerable.Range(1, 4).Select(Function(i) Transaction.SaveTransaction(Entry(_first, Enumerations.eTransactionType.Credit, 10 * i), Nothing)).ToArray()
+        Dim peer As x_Transaction = Entry(_first, Enumerations.eTransactionType.Credit, 50)
+        peer.EnteredBy = 9
+        Dim peers As Integer? = Transaction.SaveTransaction(peer, Nothing)
         ' Levels compare as numbers: the clerk's 2 is below the officer's 10.
         b_CodeDalc.Insert(New b_Code With {.CodeId = 52, .MainCode = "UL", .SubCode = "10", .Description = "Officer"})
         b_CodeDalc.Insert(New b_Code With {.CodeId = 54, .MainCode = "UL", .SubCode = "2", .Description = "Clerk"})
 
-        Assert.False(Transaction.DeleteTransaction(False, 52, 1, clerks, Officer))
-        ' No delete mode: passes without deleting.
-        Assert.True(Transaction.DeleteTransaction(True, 52, 1, clerks, Officer))
+        ' Without the check, and with no delete mode, the transaction is deleted.
+        Assert.True(Transaction.DeleteTransaction(False, 52, 1, entries(0), Officer))
+        Assert.True(Transaction.DeleteTransaction(True, 52, 1, entries(1), Officer))
+        Assert.Null(Transaction.GetTransaction(entries(0)))
+        Assert.Null(Transaction.GetTransaction(entries(1)))
         g_BankVariablesDalc.Insert(New g_BankVariables With {.Name = "TRANSACTION_DELETE_MODE", .Value = "1"})
         ' No active user below the officer's level.
-        Assert.True(Transaction.DeleteTransaction(True, 52, 1, clerks, Officer))
-        Assert.NotNull(Transaction.GetTransaction(clerks))
+        Assert.False(Transaction.DeleteTransaction(True, 52, 1, entries(2), Officer))
+        Assert.NotNull(Transaction.GetTransaction(entries(2)))
 
         a_UserDalc.Insert(New a_User With {.UserId = Clerk, .Level = 54, .Status = 1, .OrgElementId = 1})
-        Assert.True(Transaction.DeleteTransaction(True, 52, 1, clerks, Officer))
-        Assert.Null(Transaction.GetTransaction(clerks))
-        ' The user's own entry is left in place.
-        Assert.False(Transaction.DeleteTransaction(True, 52, 1, own, Clerk))
-        Assert.NotNull(Transaction.GetTransaction(own))
+        a_UserDalc.Insert(New a_User With {.UserId = 9, .Level = 52, .Status = 1, .OrgElementId = 1})
+        Assert.True(Transaction.DeleteTransaction(True, 52, 1, entries(2), Officer))
+        Assert.Null(Transaction.GetTransaction(entries(2)))
+        ' The entry of a user of the same level, and the user's own entry, are left in place.
+        Assert.False(Transaction.DeleteTransaction(True, 52, 1, peers, Officer))
+        Assert.NotNull(Transaction.GetTransaction(peers))
+        Assert.False(Transaction.DeleteTransaction(True, 52, 1, entries(3), Clerk))
+        Assert.NotNull(Transaction.GetTransaction(entries(3)))
     End Sub
 
     <Fact>
