@@ -62,7 +62,7 @@ Public Class BaseAccount
     ''' must refer to the same entry. Each changed property adds one b_ModificationLog row, and
     ''' only when the reloaded account has SuccessFlag 3.
     ''' </summary>
-    Protected Function LogModifications(ByVal types As ArrayList, ByVal oldValueObjects As ArrayList, ByVal newValueObjects As ArrayList, Optional ByVal fdLienFlag As Boolean = False) As Boolean
+    Protected Function LogModifications(ByVal types As ArrayList, ByVal oldValueObjects As ArrayList, ByVal newValueObjects As ArrayList, Optional ByVal fdLienFlag As Boolean = False, Optional ByVal transaction As DbTransaction = Nothing) As Boolean
         Dim standardAccnt As New StandardAccount
         standardAccnt.GetAccountDetails(_accountDetails.AccountId)
 
@@ -114,7 +114,7 @@ Public Class BaseAccount
                         temp.AcceptRejectFlag = False
                         temp.EnteredBy = _accountDetails.LastModifiedBy
                         temp.TransactionDate = _accountDetails.LastModifiedOn
-                        b_ModificationLogDalc.Insert(temp)
+                        b_ModificationLogDalc.Insert(temp, transaction)
                     End If
                 Next
             Next
@@ -164,16 +164,16 @@ Public Class BaseAccount
                         If fdLienInfo.FdLienInfoId IsNot Nothing Then
                             deposit.AccountId = fdLienInfo.DepositAccountId
                             deposit.AccountStatusCode = 13
-                            b_AccountDalc.Update(deposit)
-                            newDepositAccounts.Add(deposit)
+                            b_AccountDalc.Update(deposit, transaction)
                         End If
+                        newDepositAccounts.Add(deposit)
                         'Logging changes
                         types.Add(GetType(b_Account))
                         oldValueObjects.Add(oldDepositAccounts(i))
                         newValueObjects.Add(newDepositAccounts(i))
                     Next
 
-                    LogModifications(types, oldValueObjects, newValueObjects, True)
+                    LogModifications(types, oldValueObjects, newValueObjects, True, transaction)
                 End If
                 If AccountDetails.SuccessFlag = 1 Then
                     PassNewAccount(passedBy, transaction)

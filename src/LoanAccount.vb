@@ -1573,10 +1573,10 @@ Public Class LoanAccount
 
             loanInterestHistoryXQuery.AppendFormat(" AccountId = {0} and (ToDate is null", accountId)
             ' Picks the open-ended row (no ToDate) or the row whose range contains the working
-            ' date. The date is written as MM-dd-yyyy inside the SQL literal. If several rows
-            ' match, the first returned is used.
+            ' date. The date is written as MM-dd-yyyy inside the SQL literal. If both match, the
+            ' row whose range contains the working date is used.
             loanInterestHistoryXQuery.AppendFormat(" or ('{0}' between FromDate and ToDate))", workingDate.Date.ToString("MM-dd-yyyy"))
-            loanInterestHistoryList = c_LoanInterestHistoryDalc.Retrieve(loanInterestHistoryXQuery.ToString)
+            loanInterestHistoryList = c_LoanInterestHistoryDalc.Retrieve(loanInterestHistoryXQuery.ToString).OrderBy(Function(history) history.ToDate Is Nothing).ToList()
             Dim interestRate As Decimal?
             If loanInterestHistoryList.Count > 0 Then
                 interestRate = loanInterestHistoryList(0).InterestRate

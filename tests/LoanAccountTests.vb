@@ -146,9 +146,13 @@ Public Class LoanAccountTests
         Dim accountId As Integer = opened.AccountDetails.AccountId
 
         Dim loan As LoanAccount = Load(accountId)
-        loan.PassAccount(Officer, True, loan.FdLienInfoList)
+        ' A lien not yet saved has no id and leaves its deposit as it is.
+        Dim unsaved As New List(Of c_FdLienInfo)(loan.FdLienInfoList)
+        unsaved.Insert(0, New c_FdLienInfo With {.DepositAccountId = _secondDeposit, .LienAmount = 10000, .IsActive = True})
+        loan.PassAccount(Officer, True, unsaved)
         Assert.Equal(3, b_AccountDalc.RetrieveByKey(accountId).SuccessFlag)
         Assert.Equal(13, b_AccountDalc.RetrieveByKey(_deposit).AccountStatusCode)
+        Assert.Equal(8, b_AccountDalc.RetrieveByKey(_secondDeposit).AccountStatusCode)
         Assert.Equal(" Cannot modify, Account Status is 'Lien Marked' (Lien noted - Loan A/c No. '0012TL000001')",
                      Assert.Throws(Of ApplicationException)(Function() BaseAccount.IsAccountStatusOpenForAccountModification(_deposit)).Message)
 
@@ -278,11 +282,13 @@ Public Class LoanAccountTests
         liens.Rows.Add(_secondDeposit)
         Assert.Equal(7D, LoanAccount.GetWeightedAverageInterestRate(liens))
 
+        ' The current rate is open-ended; the past period's row is entered after it.
         Dim opened As LoanAccount = NewLoan()
-        opened.LoanInterestHistory.ToDate = #6/30/2026#
+        opened.LoanInterestHistory.FromDate = #7/1/2026#
+        opened.LoanInterestHistory.InterestRate = 11
         opened.OpenNewAccount()
         Dim accountId As Integer = opened.AccountDetails.AccountId
-        c_LoanInterestHistoryDalc.Insert(New c_LoanInterestHistory With {.AccountId = accountId, .FromDate = #7/1/2026#, .ToDate = #12/31/2027#, .InterestRate = 11, .PenalInterestRateAfterExpiry = 2})
+        c_LoanInterestHistoryDalc.Insert(New c_LoanInterestHistory With {.AccountId = accountId, .FromDate = #1/1/2026#, .ToDate = #6/30/2026#, .InterestRate = 12})
         Assert.Equal(12D, New LoanAccount().GetApplicableInterestRate(accountId, #3/15/2026#))
         Assert.Equal(11D, New LoanAccount().GetApplicableInterestRate(accountId, #7/1/2026#))
         Assert.Equal(13D, New LoanAccount().GetApplicableInterestRate(accountId, #2/1/2027#))
