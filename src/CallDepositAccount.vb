@@ -53,6 +53,7 @@ Public NotInheritable Class CallDepositAccount
             Try
                 ModifyAccount(transaction)
                 transaction.Commit()
+                Return True
             Catch ex As Exception
                 transaction.Rollback()
                 Throw ex
@@ -109,6 +110,7 @@ Public NotInheritable Class CallDepositAccount
             Try
                 OpenNewAccount(transaction)
                 transaction.Commit()
+                Return True
             Catch ex As Exception
                 transaction.Rollback()
                 Throw ex
@@ -256,6 +258,7 @@ Public NotInheritable Class CallDepositAccount
             Try
                 DeleteAccount(accountId, transaction)
                 transaction.Commit()
+                Return True
             Catch ex As Exception
                 transaction.Rollback()
                 Throw ex

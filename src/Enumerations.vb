@@ -449,7 +449,7 @@ Public Class Enumerations
         Deposit_173_0 = 1101
         Voucher_Withdrawal_173_1 = 1102
         Periodic_Interest_Credit_173_0 = 1103
-        Periodic_Interest_Debit_173_0 = 1104
+        Periodic_Interest_Debit_173_1 = 1104
         Miscellaneous_Debit_173_1 = 1105
         Miscellaneous_Credit_173_0 = 1106
         Account_Close_173_1 = 1107

@@ -43,6 +43,7 @@ Public NotInheritable Class FdAccount
             Try
                 ModifyAccount(objtrans)
                 objtrans.Commit()
+                Return True
             Catch ex As Exception
                 objtrans.Rollback()
                 Throw ex
@@ -86,6 +87,7 @@ Public NotInheritable Class FdAccount
             Try
                 OpenNewAccount(objtrans)
                 objtrans.Commit()
+                Return True
             Catch ex As Exception
                 objtrans.Rollback()
                 Throw ex
@@ -215,6 +217,7 @@ Public NotInheritable Class FdAccount
             Try
                 DeleteAccount(accountId, objtrans)
                 objtrans.Commit()
+                Return True
             Catch ex As Exception
                 objtrans.Rollback()
                 Throw ex

@@ -44,6 +44,7 @@ Public NotInheritable Class RdAccount
             Try
                 ModifyAccount(objtrans)
                 objtrans.Commit()
+                Return True
             Catch ex As Exception
                 objtrans.Rollback()
                 Throw ex
@@ -86,6 +87,7 @@ Public NotInheritable Class RdAccount
             Try
                 OpenNewAccount(objtrans)
                 objtrans.Commit()
+                Return True
             Catch ex As Exception
                 objtrans.Rollback()
                 Throw ex
@@ -125,6 +127,7 @@ Public NotInheritable Class RdAccount
             Try
                 DeleteAccount(accountId, objtrans)
                 objtrans.Commit()
+                Return True
             Catch ex As Exception
                 objtrans.Rollback()
                 Throw ex

@@ -84,7 +84,7 @@ Public Class AccountKindTests
         callDeposit.Fd.DepositPeriod = 3
         Assert.Equal("Interest Rate is required.", Assert.Throws(Of Exception)(Function() callDeposit.OpenNewAccount()).Message)
         callDeposit.Fd.InterestRate = 4.5D
-        callDeposit.OpenNewAccount()
+        Assert.True(callDeposit.OpenNewAccount())
         Dim accountId As Integer = callDeposit.AccountDetails.AccountId
 
         Dim loaded As New CallDepositAccount
@@ -92,13 +92,13 @@ Public Class AccountKindTests
         Assert.Equal(25000D, loaded.Fd.DepositAmount)
         loaded.Fd.DepositAmount = 30000
         loaded.Client.Name1 = "Asha Devi"
-        loaded.ModifyAccount()
+        Assert.True(loaded.ModifyAccount())
         Dim modified As New CallDepositAccount
         modified.GetAccountDetails(accountId)
         Assert.Equal(30000D, modified.Fd.DepositAmount)
         Assert.Equal("Asha Devi", Logged(accountId, "Name1").NewValue)
 
-        modified.DeleteAccount(accountId)
+        Assert.True(modified.DeleteAccount(accountId))
         Assert.Equal(0L, Rows("d_Fd", accountId))
         Assert.Null(b_AccountDalc.RetrieveByKey(accountId))
     End Sub

@@ -30,6 +30,8 @@ Public Class CodeAndClientTests
         Assert.All(debits, Sub(d) Assert.Equal(Enumerations.eTransactionType.Debit, Enumerations.GetTransactionType(d.TransactionDescriptionId)))
         Assert.Equal(14, Enumerations.GetTransactionDescriptions(Enumerations.eAccountTypeCode.Saving_Deposit).Count)
         Assert.Equal(Enumerations.eTransactionType.CreditDebit, Enumerations.GetTransactionType(Enumerations.eTransactionDescription.Other_Receivable_81_2))
+        ' The daily deposit's periodic interest debit is a debit.
+        Assert.Equal(Enumerations.eTransactionType.Debit, Enumerations.GetTransactionType(1104))
     End Sub
 
     Private Shared Function SaveClient(ByRef clientId As Integer) As Client
