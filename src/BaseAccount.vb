@@ -60,13 +60,13 @@ Public Class BaseAccount
     ''' <summary>
     ''' Compares objects through reflection. types(i), oldValueObjects(i) and newValueObjects(i)
     ''' must refer to the same entry. Each changed property adds one b_ModificationLog row, and
-    ''' only when the reloaded account has SuccessFlag 3.
+    ''' only when the reloaded account is Passed.
     ''' </summary>
     Protected Function LogModifications(ByVal types As ArrayList, ByVal oldValueObjects As ArrayList, ByVal newValueObjects As ArrayList, Optional ByVal fdLienFlag As Boolean = False, Optional ByVal transaction As DbTransaction = Nothing) As Boolean
         Dim standardAccnt As New StandardAccount
         standardAccnt.GetAccountDetails(_accountDetails.AccountId)
 
-        If standardAccnt.AccountDetails.SuccessFlag = Integer.Parse(3) Then
+        If standardAccnt.AccountDetails.SuccessFlag = AccountSuccessCode.Passed Then
             For i As Integer = 0 To types.Count - 1
                 Dim properties As PropertyInfo() = types(i).GetProperties()
                 ' One log object is reused for every property of a type; each Insert writes
@@ -137,7 +137,7 @@ Public Class BaseAccount
 
     ''' <summary>
     ''' Owns its connection and transaction. Everything commits together, or it rolls back and
-    ''' rethrows. SuccessFlag 1 goes to PassNewAccount; any other value goes to
+    ''' rethrows. An Entered account goes to PassNewAccount; any other goes to
     ''' PassUpdatedAccount.
     ''' </summary>
     Public Sub PassAccount(ByVal passedBy As Integer, Optional ByVal acceptChanges As Boolean = True, Optional ByVal fdLienInfoList As List(Of c_FdLienInfo) = Nothing)
@@ -158,12 +158,12 @@ Public Class BaseAccount
                         Dim fdLienInfo As c_FdLienInfo = fdLienInfoList(i)
                         Dim deposit As New b_Account
 
-                        ' Only lien entries that have an FdLienInfoId set their deposit
-                        ' account to status 13, the status
+                        ' Only lien entries that have an FdLienInfoId lock their deposit
+                        ' account for debit, the status
                         ' IsAccountStatusOpenForAccountModification reports with a lien note.
                         If fdLienInfo.FdLienInfoId IsNot Nothing Then
                             deposit.AccountId = fdLienInfo.DepositAccountId
-                            deposit.AccountStatusCode = 13
+                            deposit.AccountStatusCode = Enumerations.eAccountStatus.Lock_for_debit
                             b_AccountDalc.Update(deposit, transaction)
                         End If
                         newDepositAccounts.Add(deposit)
@@ -175,7 +175,7 @@ Public Class BaseAccount
 
                     LogModifications(types, oldValueObjects, newValueObjects, True, transaction)
                 End If
-                If AccountDetails.SuccessFlag = 1 Then
+                If AccountDetails.SuccessFlag = AccountSuccessCode.Entered Then
                     PassNewAccount(passedBy, transaction)
                 Else
                     PassUpdatedAccount(passedBy, acceptChanges, transaction)
@@ -272,7 +272,7 @@ Public Class BaseAccount
             AccountDetails.Balance = Nothing
 
             ' The return value is ignored; the call itself throws unless the account status is
-            ' 8, and that exception is what stops the modification.
+            ' Open, and that exception is what stops the modification.
             IsAccountStatusOpenForAccountModification(AccountDetails.AccountId)
 
             ' guid is passed ByRef, so whatever value it holds after this call is the one
@@ -304,11 +304,11 @@ Public Class BaseAccount
 
             b_ClientDalc.Update(Client, transaction)
 
-            ' An account still at SuccessFlag 1 stays at 1. Any other value becomes 2.
-            If AccountDetails.SuccessFlag = 1 Then
-                AccountDetails.SuccessFlag = 1
+            ' An account still Entered stays Entered. Any other becomes Modified.
+            If AccountDetails.SuccessFlag = AccountSuccessCode.Entered Then
+                AccountDetails.SuccessFlag = AccountSuccessCode.Entered
             Else
-                AccountDetails.SuccessFlag = 2
+                AccountDetails.SuccessFlag = AccountSuccessCode.Modified
             End If
 
             b_AccountDalc.Update(AccountDetails, transaction)
@@ -512,13 +512,13 @@ Public Class BaseAccount
 #Region " shared functions "
 
     ''' <summary>
-    ''' Sets status 9, the value IsAccountClosed tests for. Runs outside any transaction.
+    ''' Sets status Close, the value IsAccountClosed tests for. Runs outside any transaction.
     ''' </summary>
     Public Shared Sub CloseAccount(ByVal accountId As Integer)
         Dim temp As New b_Account
         Try
             temp.AccountId = accountId
-            temp.AccountStatusCode = 9
+            temp.AccountStatusCode = Enumerations.eAccountStatus.Close
             b_AccountDalc.Update(temp)
         Catch ex As Exception
             Throw ex
@@ -529,7 +529,7 @@ Public Class BaseAccount
 
     Public Shared Function IsAccountClosed(ByVal accountId As Integer) As Boolean
         Dim account As b_Account = b_AccountDalc.RetrieveByKey(accountId)
-        Return IIf(account.AccountStatusCode.Value = 9, True, False)
+        Return IIf(account.AccountStatusCode.Value = Enumerations.eAccountStatus.Close, True, False)
     End Function
 
     ''' <summary>
@@ -595,7 +595,7 @@ Public Class BaseAccount
     End Function
 
     ''' <summary>
-    ''' Returns True only for status 8. Any other status throws an ApplicationException naming
+    ''' Returns True only for status Open. Any other status throws an ApplicationException naming
     ''' the status description, so callers never see False.
     ''' </summary>
     Public Shared Function IsAccountStatusOpenForAccountModification(ByVal accountId As Integer) As Boolean
@@ -604,14 +604,14 @@ Public Class BaseAccount
         Dim lst As New List(Of c_FdLienInfo)
         Try
             BalAccount = b_AccountDalc.RetrieveByKey(accountId)
-            If BalAccount.AccountStatusCode.Value <> 8 Then
+            If BalAccount.AccountStatusCode.Value <> Enumerations.eAccountStatus.Open Then
                 'Throw error
                 IsAccountStatusOpenForAccountModification = False
                 strError.AppendFormat(" Cannot modify, Account Status is '{0}'", Code.Retrieve(Code.eCode.AccountStatus, _
                                                                                     String.Format("CodeId={0}", BalAccount.AccountStatusCode.Value))(0).Description)
-                ' For status 13, adds the display number of the first lien's loan account to
+                ' For status Lock_for_debit, adds the display number of the first lien's loan account to
                 ' the message.
-                If BalAccount.AccountStatusCode.Value = 13 Then
+                If BalAccount.AccountStatusCode.Value = Enumerations.eAccountStatus.Lock_for_debit Then
                     lst = c_FdLienInfoDalc.Retrieve(String.Format("DepositAccountId={0}", BalAccount.AccountId.Value))
                     If lst.Count > 0 Then
                         Dim loanAccountNumber As String = b_AccountDalc.RetrieveByKey(lst(0).LoanAccountId.Value).AccountNumberForDisplay

@@ -452,7 +452,7 @@ Public Class LoanAccount
             ' accountType.Value throws InvalidOperationException if the account head has no
             ' type code. Repayment schedules are only regenerated for this type, and never on
             ' a renewal.
-            If accountType.Value = 81 Then ' `loan` then
+            If accountType.Value = Enumerations.eAccountTypeCode.Term_Loan Then
                 Dim repaymentAmount As Nullable(Of Decimal)
                 ' saveEMIChart is True, so the procedure stores the schedule in this
                 ' transaction and no chart table is read back. repaymentAmount receives all
@@ -615,7 +615,7 @@ Public Class LoanAccount
                 Next
 
                 Dim accountType As Nullable(Of Integer) = g_AccountHeadDalc.RetrieveByKey(AccountDetails.AccountHeadId).AccountTypeCode
-                If accountType.Value = 81 Then ' `loan` then
+                If accountType.Value = Enumerations.eAccountTypeCode.Term_Loan Then
                     For Each disbursementSchedule As c_DisbursementSchedule In DisbursementScheduleList
                         disbursementSchedule.AccountId = AccountDetails.AccountId
                         c_DisbursementScheduleDalc.Insert(disbursementSchedule, transaction)
@@ -845,11 +845,11 @@ Public Class LoanAccount
             ' GetLienAmountBalance sums the other active liens on the deposit, leaving this
             ' lien out. Example: active liens of 50000 and 30000 with this one being the 30000
             ' gives 50000, so the status stays. With no other active lien the sum is empty,
-            ' Val gives 0 and the deposit account gets status code 8. A null FdLienInfoId
+            ' Val gives 0 and the deposit account is Open again. A null FdLienInfoId
             ' converts to 0, so nothing is left out of the sum.
             If GetLienAmountBalance(depositAccountId, FdLienInfo.FdLienInfoId) <= 0 Then
                 account.AccountId = depositAccountId
-                account.AccountStatusCode = 8
+                account.AccountStatusCode = Enumerations.eAccountStatus.Open
                 b_AccountDalc.Update(account)
             End If
         Catch ex As Exception
@@ -1282,17 +1282,13 @@ Public Class LoanAccount
         Dim totalInstallments As Integer
         Try
             With _loan
-                If .InstallmentAppliedFrequency = 71 Then
-                    'EmiPeriod = Monthly
+                If .InstallmentAppliedFrequency = Enumerations.ePeriodicFrequency.Monthly Then
                     totalInstallments = .LoanPeriod
-                ElseIf .InstallmentAppliedFrequency = 72 Then
-                    'EmiPeriod = Quarterly
+                ElseIf .InstallmentAppliedFrequency = Enumerations.ePeriodicFrequency.Quarterly Then
                     totalInstallments = CInt(.LoanPeriod / 3)
-                ElseIf .InstallmentAppliedFrequency = 74 Then
-                    'EmiPeriod = Yearly
+                ElseIf .InstallmentAppliedFrequency = Enumerations.ePeriodicFrequency.Yearly Then
                     totalInstallments = CInt(.LoanPeriod / 12)
-                ElseIf .InstallmentAppliedFrequency = 73 Then
-                    'EmiPeriod = Half yearly
+                ElseIf .InstallmentAppliedFrequency = Enumerations.ePeriodicFrequency.Half_Yearly Then
                     totalInstallments = CInt(.LoanPeriod / 6)
                 End If
             End With
@@ -1472,17 +1468,13 @@ Public Class LoanAccount
         ' half-yearly or 2 yearly instalments. CInt rounds halves to even, so 30 months yearly
         ' (2.5) gives 2 and 18 months yearly (1.5) also gives 2. Any other frequency code
         ' returns the default 0.
-        If _loan.InstallmentAppliedFrequency = 71 Then
-            'EmiPeriod = Monthly
+        If _loan.InstallmentAppliedFrequency = Enumerations.ePeriodicFrequency.Monthly Then
             GetNoofInstallments = _loan.LoanPeriod
-        ElseIf _loan.InstallmentAppliedFrequency = 72 Then
-            'EmiPeriod = Quarterly
+        ElseIf _loan.InstallmentAppliedFrequency = Enumerations.ePeriodicFrequency.Quarterly Then
             GetNoofInstallments = CInt(_loan.LoanPeriod / 3)
-        ElseIf _loan.InstallmentAppliedFrequency = 74 Then
-            'EmiPeriod = Yearly
+        ElseIf _loan.InstallmentAppliedFrequency = Enumerations.ePeriodicFrequency.Yearly Then
             GetNoofInstallments = CInt(_loan.LoanPeriod / 12)
-        ElseIf _loan.InstallmentAppliedFrequency = 73 Then
-            'EmiPeriod = Half yearly
+        ElseIf _loan.InstallmentAppliedFrequency = Enumerations.ePeriodicFrequency.Half_Yearly Then
             GetNoofInstallments = CInt(_loan.LoanPeriod / 6)
         End If
     End Function
