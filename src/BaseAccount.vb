@@ -128,10 +128,9 @@ Public Class BaseAccount
     End Function
 
     Public Function GetUnPassedAccounts(ByVal accountHeadId As Integer) As List(Of b_Account)
-        Dim un As List(Of b_Account) = b_AccountDalc.Retrieve(String.Format("AccountHeadID ={0} and SuccessFlag in ({1},{2})", _
+        Return b_AccountDalc.Retrieve(String.Format("AccountHeadID ={0} and SuccessFlag in ({1},{2})", _
                                      accountHeadId, Integer.Parse(AccountSuccessCode.Entered), _
                                      Integer.Parse(AccountSuccessCode.Modified)))
-        Return un
 
     End Function
 
@@ -321,7 +320,7 @@ Public Class BaseAccount
                 Else
                     If Not String.IsNullOrEmpty(spInst.InstructionDescription) Then
                         spInst.AccountId = AccountDetails.AccountId
-                        spInst.InstructionNumber = CInt(GetInstructionNumberByAccount(AccountDetails.AccountId))
+                        spInst.InstructionNumber = GetInstructionNumberByAccount(AccountDetails.AccountId)
                         b_SpecialInstructionDalc.Insert(spInst, transaction)
                     End If
                 End If
@@ -346,7 +345,6 @@ Public Class BaseAccount
     ''' its AccountId.
     ''' </summary>
     Public Function OpenNewAccount(ByVal transaction As DbTransaction) As Boolean
-        Dim db As New Database(ConfigManager.ConnectionStringName)
         Try
             ApplyBussinessLogic()
 
@@ -426,7 +424,7 @@ Public Class BaseAccount
             ' a description.
             For Each spInst As b_SpecialInstruction In SpecialInstructions
                 spInst.AccountId = AccountDetails.AccountId
-                spInst.InstructionNumber = CInt(GetInstructionNumberByAccount(AccountDetails.AccountId))
+                spInst.InstructionNumber = GetInstructionNumberByAccount(AccountDetails.AccountId)
 
                 b_SpecialInstructionDalc.Insert(spInst, transaction)
             Next
@@ -452,8 +450,6 @@ Public Class BaseAccount
             End If
         Catch ex As Exception
             Throw ex
-        Finally
-            db = Nothing
         End Try
     End Function
 
@@ -529,7 +525,7 @@ Public Class BaseAccount
 
     Public Shared Function IsAccountClosed(ByVal accountId As Integer) As Boolean
         Dim account As b_Account = b_AccountDalc.RetrieveByKey(accountId)
-        Return IIf(account.AccountStatusCode.Value = Enumerations.eAccountStatus.Close, True, False)
+        Return account.AccountStatusCode.Value = Enumerations.eAccountStatus.Close
     End Function
 
     ''' <summary>
@@ -590,8 +586,7 @@ Public Class BaseAccount
             orgElementCode = g_OrgElementDalc.RetrieveByKey(orgElementId).Code
         End If
         Dim accountHeadCode = g_AccountHeadDalc.RetrieveByKey(accountHeadId).AccountHeadCode
-        Dim accuntNumberForDisplay = orgElementCode + accountHeadCode.Trim() + accountNumber.ToString().PadLeft(6, "0")
-        Return accuntNumberForDisplay
+        Return orgElementCode + accountHeadCode.Trim() + accountNumber.ToString().PadLeft(6, "0")
     End Function
 
     ''' <summary>

@@ -40,18 +40,12 @@ Public Class Client
             ' A main address is required: CType throws if AddressId is Nothing. Guardian and
             ' occupation addresses are loaded only when their ids are set.
             _client = New ClientWrapper(b_ClientDalc.RetrieveByKey(clientId))
-            Dim address1 As Pelravia.Bank.Model.b_Address = b_AddressDalc.RetrieveByKey(CType(_client.AddressId, Integer))
-            _client.Address = address1
-            address1 = Nothing
+            _client.Address = b_AddressDalc.RetrieveByKey(CType(_client.AddressId, Integer))
             If _client.GuardianAddressId Is Nothing = False Then
-                Dim address2 As Pelravia.Bank.Model.b_Address = b_AddressDalc.RetrieveByKey(CType(_client.GuardianAddressId, Integer))
-                _client.GuardianAddress = address2
-                address2 = Nothing
+                _client.GuardianAddress = b_AddressDalc.RetrieveByKey(CType(_client.GuardianAddressId, Integer))
             End If
             If _client.OccupationAddressId Is Nothing = False Then
-                Dim address3 As Pelravia.Bank.Model.b_Address = b_AddressDalc.RetrieveByKey(CType(_client.OccupationAddressId, Integer))
-                _client.OccupationAddress = address3
-                address3 = Nothing
+                _client.OccupationAddress = b_AddressDalc.RetrieveByKey(CType(_client.OccupationAddressId, Integer))
             End If
         Catch ex As Exception
             Throw ex

@@ -632,7 +632,7 @@ Public Class LoanAccount
                         ' is passed as 0 instead of the scheme's value, and CreatedBy and
                         ' CreatedOn are passed in place of the last-modified fields.
                         LoanRepayment(CType(_loan.InterestCalculationMethod, Enumerations.eEMICalculationMethod), _loan.ExpiryDate, _
-                                         CShort(_loan.InstallmentAppliedFrequency), CShort(0), _loan.FirstPrincipleDueDate, CDec(_loan.DisbursementAmount), CDec(_loan.InstallmentAmount), _
+                                         CShort(_loan.InstallmentAppliedFrequency), 0, _loan.FirstPrincipleDueDate, CDec(_loan.DisbursementAmount), CDec(_loan.InstallmentAmount), _
                                          CDec(_loanInterestHistory.InterestRate), _loan.ApprovalDate, CDec(Loan.LoanPeriod), CInt(AccountDetails.AccountHeadId), _
                                          CInt(AccountDetails.AccountId), CInt(Loan.CreatedBy), True, Loan.CreatedOn, repaymentAmount, repaymentAmount, repaymentAmount, Nothing, transaction)
                     End If
@@ -1379,11 +1379,9 @@ Public Class LoanAccount
     Public Shared Function LoanInterestPosting(ByVal accountheadid As Integer?, _
                      ByVal orgelementid As Integer?, ByVal fromdate As Date?, ByVal todate As Date?, _
                      ByVal passofficer As Integer?) As System.Data.DataSet
-        Dim dataSet As DataSet
         Try
             ' Runs without a caller transaction.
-            dataSet = LoanInterestPosting(accountheadid, orgelementid, fromdate, todate, passofficer, Nothing)
-            LoanInterestPosting = dataSet
+            Return LoanInterestPosting(accountheadid, orgelementid, fromdate, todate, passofficer, Nothing)
         Catch ex As Exception
             Throw ex
         End Try
@@ -1400,7 +1398,7 @@ Public Class LoanAccount
             ' The Boolean argument is True exactly when a transaction is supplied and False
             ' for the stand-alone overload above.
             Dim returnedValue As DataSet = SqlStoredProcedureExecutor.pr_c_LoanInterestPosting(transaction, returnCode, _
-                                        accountheadid, orgelementid, fromdate, todate, passofficer, IIf(Not transaction Is Nothing, True, False), errorMessage, False)
+                                        accountheadid, orgelementid, fromdate, todate, passofficer, transaction IsNot Nothing, errorMessage, False)
 
             If Not String.IsNullOrEmpty(errorMessage) Then
                 Throw New ApplicationException(errorMessage)
@@ -1501,7 +1499,6 @@ Public Class LoanAccount
     Private Shared Function GetLienAmountBalance(ByVal accountId As Integer, Optional ByVal fdLienInfoId As Integer = 0) As Decimal
         Dim lienInfoList As New Database(ConfigManager.ConnectionStringName)
         Dim fdBalanceInfoBuilder As New StringBuilder
-        Dim FdLienBalance As Decimal
         Dim dataSet As DataSet
         Try
             ' Only active liens count; a NULL IsActive is treated as inactive.
@@ -1512,8 +1509,7 @@ Public Class LoanAccount
             dataSet = lienInfoList.ExecuteDataSet(CommandType.Text, fdBalanceInfoBuilder.ToString)
             ' SUM over no rows returns NULL, which becomes an empty string and then 0 through
             ' Val.
-            FdLienBalance = CDec(Val(dataSet.Tables(0).Rows(0)("LienBalance").ToString))
-            Return FdLienBalance
+            Return CDec(Val(dataSet.Tables(0).Rows(0)("LienBalance").ToString))
         Catch ex As Exception
             Throw ex
         Finally

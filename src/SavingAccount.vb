@@ -384,7 +384,6 @@ Partial Public Class SavingAccount
         If connectionString = "" Then
             connectionString = ConfigManager.ConnectionStringName
         End If
-        Dim db As Database = New Database(connectionString)
         Try
             ' Same rule as the overload above.
             Dim chequeBook As List(Of x_ChequeBook) = x_ChequeBookDalc.Retrieve(String.Format("accountId = {0}", accountId & " and Passedby is not null"), connectionString)
@@ -396,9 +395,6 @@ Partial Public Class SavingAccount
             End If
         Catch ex As Exception
             Throw ex
-        Finally
-            db = Nothing
-
         End Try
     End Function
 #End Region

@@ -27,14 +27,12 @@ Public Class StandardAccount
 #Region " Private Methods "
 
     Protected Sub LogOldValues(ByRef guid As Guid?, ByVal transaction As DbTransaction)
-        Dim exp As Exception
         Try
             SqlStoredProcedureExecutor.pr_b_LogOldValues(transaction, 0, AccountDetails.AccountId, guid, False)
         Catch ex As Exception
 
             ' write in log file
-            exp = ex
-            Throw exp
+            Throw ex
 
         End Try
     End Sub
@@ -45,16 +43,13 @@ Public Class StandardAccount
 
     Protected Overloads Sub LogModifications(ByVal guid As Guid, ByVal transaction As DbTransaction)
 
-        Dim exp As Exception
-
         Try
             SqlStoredProcedureExecutor.pr_b_logModification(transaction, 0 _
                                                      , AccountDetails.AccountId, guid, AccountDetails.LastModifiedBy, AccountDetails.LastModifiedOn, False)
         Catch ex As Exception
 
             ' write in log file
-            exp = ex
-            Throw exp
+            Throw ex
 
         End Try
 
@@ -63,7 +58,6 @@ Public Class StandardAccount
     Protected Overloads Function LogModifications(ByVal types As ArrayList, _
                 ByVal oldValueObjects As ArrayList, ByVal newValueObjects As ArrayList) As Boolean
         Dim account As New StandardAccount
-        Dim exp As Exception
         Try
             Dim counter As Integer
             ' A separate instance is loaded, so the old values come from the database rather than
@@ -83,8 +77,7 @@ Public Class StandardAccount
             LogModifications(types, oldValueObjects, newValueObjects, False)
         Catch ex As Exception
 
-            exp = ex
-            Throw exp
+            Throw ex
         Finally
             account = Nothing
         End Try
@@ -96,7 +89,6 @@ Public Class StandardAccount
 
     Public Overloads Sub GetAccountDetails(ByVal accountId As Integer)
 
-        Dim exp As Exception
         Dim jointDalcList As List(Of b_Joint)
         Dim jointDetailWrapper As JointWrapper
 
@@ -119,8 +111,7 @@ Public Class StandardAccount
 
         Catch ex As Exception
 
-            exp = ex
-            Throw exp
+            Throw ex
 
         End Try
 
@@ -221,7 +212,6 @@ Public Class StandardAccount
     Public Overloads Function OpenNewAccount(ByVal transaction As DbTransaction) As Boolean
 
         Dim jointImageId As Integer
-        Dim database As New Pelravia.Practices.EnterpriseLibrary.Data.Database(Pelravia.Practices.EnterpriseLibrary.Data.ConfigManager.ConnectionStringName)
         Try
             ApplyBussinessLogic()
             MyBase.OpenNewAccount(transaction)
@@ -240,13 +230,10 @@ Public Class StandardAccount
 
             Throw ex
 
-        Finally
-            database = Nothing
         End Try
     End Function
 
     Public Overloads Function DeleteAccount(ByVal accountId As Integer, ByVal transaction As DbTransaction) As Boolean
-        Dim exp As Exception
         Try
             If Not RetailBanking.Transaction.IsAccountHavingTransactions(accountId) Then
                 'check account closed, opened or modified today or not??
@@ -259,8 +246,7 @@ Public Class StandardAccount
             End If
         Catch ex As Exception
 
-            exp = ex
-            Throw exp
+            Throw ex
 
         End Try
     End Function
@@ -270,12 +256,10 @@ Public Class StandardAccount
     ''' account change.
     ''' </summary>
     Public Shared Sub DeleteJoint(ByVal jointId As Integer)
-        Dim exp As Exception
         Try
             b_JointDalc.Delete(String.Format("JointId={0}", jointId))
         Catch ex As Exception
-            exp = ex
-            Throw exp
+            Throw ex
         End Try
     End Sub
 #End Region

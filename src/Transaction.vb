@@ -19,8 +19,6 @@ Public Class Transaction
 
     Public Shared Sub PostBatchTransaction(ByVal batchNumber As Nullable(Of Integer), ByVal orgElementId As Nullable(Of Integer), ByVal transactionDate As Nullable(Of DateTime), ByVal passingOfficer As Nullable(Of Integer), ByVal source As Nullable(Of Integer), ByVal transaction As System.Data.Common.DbTransaction)
 
-        Dim dummy_transaction As New x_Transaction
-
         Try
             Dim dummy As New x_Transaction
             With dummy
@@ -40,8 +38,6 @@ Public Class Transaction
 
         Catch ex As Exception
             Throw ex
-        Finally
-            dummy_transaction = Nothing
         End Try
 
     End Sub
@@ -277,9 +273,9 @@ Public Class Transaction
         Dim errorNumber As Integer
         Try
             ' value must not be Nothing, and TransactionAmount must hold a value; otherwise the
-            ' call fails before the procedure runs. The IIf flag is True exactly when the caller
-            ' supplied a DbTransaction.
-            Dim dataSet As DataSet = SqlStoredProcedureExecutor.pr_x_transaction(transaction, errorNumber, batchNumber, value.TransactionId, value.OrgElementId, value.AccountHeadId, value.AccountId, value.TokenNumber, value.TransactionDate, value.TransactionType, value.ModeOfTransactionCode, value.TransactionDescriptionId, value.Remarks, value.EnteredBy, value.ChequeNumber, value.ChequeDate, value.ChequePaidTo, value.TransactionAmount.Value, value.Source, Enumerations.ePassFlag.UnPass, contraAccountHeadId, contraAccountId, contraTransactionType, contraTransactionDescriptionId, contraRemarks, value.SlipNumber, False, True, doPass, newTransactionNumber, newContraTransactionNumber, IIf(transaction Is Nothing = False, True, False), bankId, branchId, value.InstrumentTypeId, value.InstrumentId, value.OtherReceivableId, contraOtherReceivableIdTrf, value.AgentClientId, Nothing, Nothing, error_message, True)
+            ' call fails before the procedure runs. The in-transaction flag is True exactly when
+            ' the caller supplied a DbTransaction.
+            Dim dataSet As DataSet = SqlStoredProcedureExecutor.pr_x_transaction(transaction, errorNumber, batchNumber, value.TransactionId, value.OrgElementId, value.AccountHeadId, value.AccountId, value.TokenNumber, value.TransactionDate, value.TransactionType, value.ModeOfTransactionCode, value.TransactionDescriptionId, value.Remarks, value.EnteredBy, value.ChequeNumber, value.ChequeDate, value.ChequePaidTo, value.TransactionAmount.Value, value.Source, Enumerations.ePassFlag.UnPass, contraAccountHeadId, contraAccountId, contraTransactionType, contraTransactionDescriptionId, contraRemarks, value.SlipNumber, False, True, doPass, newTransactionNumber, newContraTransactionNumber, transaction IsNot Nothing, bankId, branchId, value.InstrumentTypeId, value.InstrumentId, value.OtherReceivableId, contraOtherReceivableIdTrf, value.AgentClientId, Nothing, Nothing, error_message, True)
 
             'Throw exception on sp errors
             If String.IsNullOrEmpty(error_message) = False Then
@@ -463,9 +459,7 @@ Public Class Transaction
         Dim db As Database = New Database(connectionString)
 
         Try
-            Dim unPassedTransactionAmount As Decimal = CType(db.ExecuteScalar(CommandType.Text, sqlCommand.ToString()), Decimal)
-
-            Return unPassedTransactionAmount
+            Return CType(db.ExecuteScalar(CommandType.Text, sqlCommand.ToString()), Decimal)
         Catch ex As Exception
             Throw ex
         Finally
