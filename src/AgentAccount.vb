@@ -18,18 +18,18 @@ Public NotInheritable Class AgentAccount
     ''' Starts as an empty agent and an empty guarantor list, so opening an account with no
     ''' guarantors inserts only the agent row.
     ''' </summary>
-    Private _agentAccount As New b_Agent
+    Private _agent As New b_Agent
     Private _agentGuarantorList As New List(Of AgentGuarantorWrapper)
 
     ''' <summary>
-    ''' Gets or sets an b_AgentAccount object.
+    ''' Gets or sets a b_Agent object.
     ''' </summary>
     Public Property Agent() As b_Agent
         Get
-            Return _agentAccount
+            Return _agent
         End Get
         Set(ByVal value As b_Agent)
-            _agentAccount = value
+            _agent = value
         End Set
     End Property
 
@@ -120,7 +120,7 @@ Public NotInheritable Class AgentAccount
             LogModifications(New ArrayList, New ArrayList, New ArrayList)
             MyBase.ModifyAccount(transaction)
             'Update Agent Account details
-            b_AgentDalc.Update(_agentAccount, transaction)
+            b_AgentDalc.Update(_agent, transaction)
             Dim i As Integer
             ' A guarantor with an AgentGuarantorId already exists and is updated together with its
             ' address. One without an id is new: its address is inserted first to get an
@@ -132,14 +132,14 @@ Public NotInheritable Class AgentAccount
                     b_AddressDalc.Update(_agentGuarantorList.Item(i).Address, transaction)
                 Else
                     'Add Agent Guarantor
-                    Dim address As AgentGuarantorWrapper = _agentGuarantorList.Item(i)
+                    Dim newGuarantor As AgentGuarantorWrapper = _agentGuarantorList.Item(i)
                     Dim id As Int32
                     ' Receives the new address id through the ByRef argument. The guarantor insert
                     ' below needs it.
-                    b_AddressDalc.Insert(address.Address, transaction, id)
-                    address.AddressId = id
-                    address.AgentId = _agentAccount.AgentId
-                    b_AgentGuarantorDalc.Insert(address, transaction)
+                    b_AddressDalc.Insert(newGuarantor.Address, transaction, id)
+                    newGuarantor.AddressId = id
+                    newGuarantor.AgentId = _agent.AgentId
+                    b_AgentGuarantorDalc.Insert(newGuarantor, transaction)
                 End If
             Next
         Catch ex As Exception
@@ -195,20 +195,20 @@ Public NotInheritable Class AgentAccount
             ' this call.
             MyBase.OpenNewAccount(transaction)
 
-            _agentAccount.AccountId = AccountDetails.AccountId
+            _agent.AccountId = AccountDetails.AccountId
             Dim Id As Int32
             ' Receives the new AgentId through Id. Every guarantor inserted below is linked to
             ' that AgentId.
-            b_AgentDalc.Insert(_agentAccount, transaction, Id)
+            b_AgentDalc.Insert(_agent, transaction, Id)
             Agent.AgentId = Id
 
-            For Each address As AgentGuarantorWrapper In _agentGuarantorList
+            For Each guarantor As AgentGuarantorWrapper In _agentGuarantorList
                 ' Id is reused for each new address id. AgentId was already stored on the agent
                 ' before the loop, so reusing the variable loses nothing.
-                b_AddressDalc.Insert(address.Address, transaction, Id)
-                address.AddressId = Id
-                address.AgentId = _agentAccount.AgentId
-                b_AgentGuarantorDalc.Insert(address, transaction)
+                b_AddressDalc.Insert(guarantor.Address, transaction, Id)
+                guarantor.AddressId = Id
+                guarantor.AgentId = _agent.AgentId
+                b_AgentGuarantorDalc.Insert(guarantor, transaction)
             Next
         Catch Ex As Exception
             Throw Ex
@@ -238,16 +238,16 @@ Public NotInheritable Class AgentAccount
         listOfAgents = b_AgentDalc.Retrieve(String.Format("accountId = {0}", accountId))
         ' Item(0) throws ArgumentOutOfRangeException when the account has no agent row. Only the
         ' first agent row is used.
-        _agentAccount = listOfAgents.Item(0)
-        If _agentAccount.AgentId IsNot Nothing Then
-            Dim listOfAgentGuarantors As List(Of b_AgentGuarantor) = b_AgentGuarantorDalc.Retrieve(String.Format("agentId = {0}", _agentAccount.AgentId))
+        _agent = listOfAgents.Item(0)
+        If _agent.AgentId IsNot Nothing Then
+            Dim listOfAgentGuarantors As List(Of b_AgentGuarantor) = b_AgentGuarantorDalc.Retrieve(String.Format("agentId = {0}", _agent.AgentId))
             Dim wrapper As AgentGuarantorWrapper
             ' Guarantors are appended to the current list without clearing it, so load into a
             ' fresh instance. Each address is fetched by AddressId, and CType throws if that id is
             ' Nothing.
-            For Each gt As b_AgentGuarantor In listOfAgentGuarantors
-                wrapper = New AgentGuarantorWrapper(gt)
-                wrapper.Address = b_AddressDalc.RetrieveByKey(CType(gt.AddressId, Integer))
+            For Each guarantor As b_AgentGuarantor In listOfAgentGuarantors
+                wrapper = New AgentGuarantorWrapper(guarantor)
+                wrapper.Address = b_AddressDalc.RetrieveByKey(CType(guarantor.AddressId, Integer))
                 _agentGuarantorList.Add(wrapper)
                 wrapper = Nothing
             Next
@@ -270,8 +270,8 @@ Public NotInheritable Class AgentAccount
         Try
             savedAccount.GetAccountDetails(CInt(Me.AccountDetails.AccountId))
             types.Add(GetType(b_Agent))
-            oldValueObjects.Add(savedAccount._agentAccount)
-            newValueObjects.Add(Me._agentAccount)
+            oldValueObjects.Add(savedAccount._agent)
+            newValueObjects.Add(Me._agent)
             MyBase.LogModifications(types, oldValueObjects, newValueObjects)
 
         Catch ex As Exception

@@ -71,10 +71,10 @@ Public Class BaseAccount
                 Dim properties As PropertyInfo() = types(i).GetProperties()
                 ' One log object is reused for every property of a type; each Insert writes
                 ' whatever fields it holds at that moment.
-                Dim temp As New b_ModificationLog
+                Dim log As New b_ModificationLog
                 For Each p As PropertyInfo In properties      'OLD VALUES
 
-                    Dim oldvalue, objvalue As Object
+                    Dim oldvalue, newvalue As Object
                     ' A Nothing old object (TargetException) or a short old list
                     ' (ArgumentOutOfRangeException) counts as an empty old value. Every
                     ' non-empty new property is then logged as a change.
@@ -94,27 +94,27 @@ Public Class BaseAccount
                     ' The new side is read without a catch, so a Nothing or missing entry here
                     ' lets the exception propagate.
                     If p.GetValue(newValueObjects(i), Nothing) IsNot Nothing Then
-                        objvalue = p.GetValue(newValueObjects(i), Nothing)
+                        newvalue = p.GetValue(newValueObjects(i), Nothing)
                         ' Int32.MinValue means "not set" and is logged as empty. Example: old
                         ' empty and new Int32.MinValue produce no row.
-                        If Object.Equals(objvalue, Int32.MinValue) Then
-                            objvalue = String.Empty
+                        If Object.Equals(newvalue, Int32.MinValue) Then
+                            newvalue = String.Empty
                         End If
                     Else
-                        objvalue = String.Empty
+                        newvalue = String.Empty
                     End If
                     ' Values are compared trimmed, so "ABC " and "ABC" match. Old and new
                     ' values are stored untrimmed.
-                    If Not String.Equals(oldvalue.ToString.Trim, objvalue.ToString.Trim) Then
-                        temp.OldValue = oldvalue.ToString
-                        temp.NewValue = objvalue.ToString
-                        temp.AccountId = _accountDetails.AccountId
-                        temp.TableName = types(i).Name
-                        temp.ColumnName = p.Name
-                        temp.AcceptRejectFlag = False
-                        temp.EnteredBy = _accountDetails.LastModifiedBy
-                        temp.TransactionDate = _accountDetails.LastModifiedOn
-                        b_ModificationLogDalc.Insert(temp, transaction)
+                    If Not String.Equals(oldvalue.ToString.Trim, newvalue.ToString.Trim) Then
+                        log.OldValue = oldvalue.ToString
+                        log.NewValue = newvalue.ToString
+                        log.AccountId = _accountDetails.AccountId
+                        log.TableName = types(i).Name
+                        log.ColumnName = p.Name
+                        log.AcceptRejectFlag = False
+                        log.EnteredBy = _accountDetails.LastModifiedBy
+                        log.TransactionDate = _accountDetails.LastModifiedOn
+                        b_ModificationLogDalc.Insert(log, transaction)
                     End If
                 Next
             Next
@@ -278,8 +278,8 @@ Public Class BaseAccount
             ' LogModifications receives at the end, tying the old-value and modification
             ' records together.
             LogOldValues(guid, transaction)
-            ' temp is shared by both address inserts; each Insert sets it before it is read.
-            Dim temp As Integer
+            ' addressId is shared by both address inserts; each Insert sets it before it is read.
+            Dim addressId As Integer
 
             ' Addresses are written before the client, so that any new address id lands on the
             ' client row when it is updated.
@@ -289,16 +289,16 @@ Public Class BaseAccount
                 b_AddressDalc.Update(Client.GuardianAddress, transaction)
             Else
                 If Not String.IsNullOrEmpty(Client.GuardianAddress.AddressLine1) Then
-                    b_AddressDalc.Insert(Client.GuardianAddress, transaction, temp)
-                    Client.GuardianAddressId = temp
+                    b_AddressDalc.Insert(Client.GuardianAddress, transaction, addressId)
+                    Client.GuardianAddressId = addressId
                 End If
             End If
 
             If Client.OccupationAddress.AddressId IsNot Nothing Then
                 b_AddressDalc.Update(Client.OccupationAddress, transaction)
             ElseIf Not String.IsNullOrEmpty(Client.OccupationAddress.AddressLine1) Then
-                b_AddressDalc.Insert(Client.OccupationAddress, transaction, temp)
-                Client.OccupationAddressId = temp
+                b_AddressDalc.Insert(Client.OccupationAddress, transaction, addressId)
+                Client.OccupationAddressId = addressId
             End If
 
             b_ClientDalc.Update(Client, transaction)
@@ -356,23 +356,23 @@ Public Class BaseAccount
                 End If
             End If
             If AccountDetails.ClientId Is Nothing Then
-                Dim temp As Integer
+                Dim id As Integer
 
                 ' For a new client, each address is inserted first and its id copied onto
                 ' Client before the client insert. The new client id then goes to
                 ' AccountDetails.ClientId.
-                b_AddressDalc.Insert(Client.Address, transaction, temp)
-                Client.AddressId = temp
+                b_AddressDalc.Insert(Client.Address, transaction, id)
+                Client.AddressId = id
                 If Not String.IsNullOrEmpty(Client.GuardianAddress.AddressLine1) Then
-                    b_AddressDalc.Insert(Client.GuardianAddress, transaction, temp)
-                    Client.GuardianAddressId = temp
+                    b_AddressDalc.Insert(Client.GuardianAddress, transaction, id)
+                    Client.GuardianAddressId = id
                 End If
                 If Not String.IsNullOrEmpty(Client.OccupationAddress.AddressLine1) Then
-                    b_AddressDalc.Insert(Client.OccupationAddress, transaction, temp)
-                    Client.OccupationAddressId = temp
+                    b_AddressDalc.Insert(Client.OccupationAddress, transaction, id)
+                    Client.OccupationAddressId = id
                 End If
-                b_ClientDalc.Insert(Client, transaction, temp)
-                AccountDetails.ClientId = temp
+                b_ClientDalc.Insert(Client, transaction, id)
+                AccountDetails.ClientId = id
 
             Else
                 ' Copies the stored ids onto the address objects so the updates target the
@@ -383,21 +383,21 @@ Public Class BaseAccount
                     Client.GuardianAddress.AddressId = Client.GuardianAddressId
                     b_AddressDalc.Update(Client.GuardianAddress, transaction)
                 Else
-                    Dim temp As Integer
+                    Dim id As Integer
                     If Not String.IsNullOrEmpty(Client.GuardianAddress.AddressLine1) Then
-                        b_AddressDalc.Insert(Client.GuardianAddress, transaction, temp)
-                        Client.GuardianAddressId = temp
+                        b_AddressDalc.Insert(Client.GuardianAddress, transaction, id)
+                        Client.GuardianAddressId = id
                     End If
                 End If
                 If Client.OccupationAddressId IsNot Nothing Then
                     Client.OccupationAddress.AddressId = Client.OccupationAddressId
                     b_AddressDalc.Update(Client.OccupationAddress, transaction)
                 Else
-                    Dim temp As Integer
+                    Dim id As Integer
 
                     If Not String.IsNullOrEmpty(Client.OccupationAddress.AddressLine1) Then
-                        b_AddressDalc.Insert(Client.OccupationAddress, transaction, temp)
-                        Client.OccupationAddressId = temp
+                        b_AddressDalc.Insert(Client.OccupationAddress, transaction, id)
+                        Client.OccupationAddressId = id
                     End If
                 End If
 
@@ -417,9 +417,9 @@ Public Class BaseAccount
             End If
             AccountDetails.SuccessFlag = AccountEnums.AccountSuccessCode.Entered
 
-            Dim temp2 As Integer
-            b_AccountDalc.Insert(AccountDetails, transaction, temp2)
-            AccountDetails.AccountId = temp2
+            Dim accountId As Integer
+            b_AccountDalc.Insert(AccountDetails, transaction, accountId)
+            AccountDetails.AccountId = accountId
             ' Unlike ModifyAccount, every instruction is inserted here, including ones without
             ' a description.
             For Each spInst As b_SpecialInstruction In SpecialInstructions
@@ -437,16 +437,16 @@ Public Class BaseAccount
             ' exists for the new id.
             Dim interest As List(Of b_Interest) = b_InterestDalc.Retrieve(String.Format("accountId = {0}", AccountDetails.AccountId))
             If interest.Count = 0 Then
-                Dim temp As New b_Interest
-                temp.AccountId = AccountDetails.AccountId
-                temp.InterestReceivablePayable = 0
-                temp.InterestReceivedPaid = 0
-                temp.ToDate = AccountDetails.AccountOpenDate
-                temp.OpeningBalance = 0
-                temp.OpeningInterest = 0
-                temp.CurrentInterest = 0
-                b_InterestDalc.Insert(temp, transaction)
-                temp = Nothing
+                Dim newInterest As New b_Interest
+                newInterest.AccountId = AccountDetails.AccountId
+                newInterest.InterestReceivablePayable = 0
+                newInterest.InterestReceivedPaid = 0
+                newInterest.ToDate = AccountDetails.AccountOpenDate
+                newInterest.OpeningBalance = 0
+                newInterest.OpeningInterest = 0
+                newInterest.CurrentInterest = 0
+                b_InterestDalc.Insert(newInterest, transaction)
+                newInterest = Nothing
             End If
         Catch ex As Exception
             Throw ex
@@ -511,15 +511,15 @@ Public Class BaseAccount
     ''' Sets status Close, the value IsAccountClosed tests for. Runs outside any transaction.
     ''' </summary>
     Public Shared Sub CloseAccount(ByVal accountId As Integer)
-        Dim temp As New b_Account
+        Dim account As New b_Account
         Try
-            temp.AccountId = accountId
-            temp.AccountStatusCode = Enumerations.eAccountStatus.Close
-            b_AccountDalc.Update(temp)
+            account.AccountId = accountId
+            account.AccountStatusCode = Enumerations.eAccountStatus.Close
+            b_AccountDalc.Update(account)
         Catch ex As Exception
             Throw ex
         Finally
-            temp = Nothing
+            account = Nothing
         End Try
     End Sub
 
@@ -594,22 +594,22 @@ Public Class BaseAccount
     ''' the status description, so callers never see False.
     ''' </summary>
     Public Shared Function IsAccountStatusOpenForAccountModification(ByVal accountId As Integer) As Boolean
-        Dim BalAccount As b_Account
+        Dim account As b_Account
         Dim strError As New StringBuilder
-        Dim lst As New List(Of c_FdLienInfo)
+        Dim lienInfoList As New List(Of c_FdLienInfo)
         Try
-            BalAccount = b_AccountDalc.RetrieveByKey(accountId)
-            If BalAccount.AccountStatusCode.Value <> Enumerations.eAccountStatus.Open Then
+            account = b_AccountDalc.RetrieveByKey(accountId)
+            If account.AccountStatusCode.Value <> Enumerations.eAccountStatus.Open Then
                 'Throw error
                 IsAccountStatusOpenForAccountModification = False
                 strError.AppendFormat(" Cannot modify, Account Status is '{0}'", Code.Retrieve(Code.eCode.AccountStatus, _
-                                                                                    String.Format("CodeId={0}", BalAccount.AccountStatusCode.Value))(0).Description)
-                ' For status Lock_for_debit, adds the display number of the first lien's loan account to
-                ' the message.
-                If BalAccount.AccountStatusCode.Value = Enumerations.eAccountStatus.Lock_for_debit Then
-                    lst = c_FdLienInfoDalc.Retrieve(String.Format("DepositAccountId={0}", BalAccount.AccountId.Value))
-                    If lst.Count > 0 Then
-                        Dim loanAccountNumber As String = b_AccountDalc.RetrieveByKey(lst(0).LoanAccountId.Value).AccountNumberForDisplay
+                                                                                    String.Format("CodeId={0}", account.AccountStatusCode.Value))(0).Description)
+                ' For status Lock_for_debit, adds the display number of the first lien's loan
+                ' account to the message.
+                If account.AccountStatusCode.Value = Enumerations.eAccountStatus.Lock_for_debit Then
+                    lienInfoList = c_FdLienInfoDalc.Retrieve(String.Format("DepositAccountId={0}", account.AccountId.Value))
+                    If lienInfoList.Count > 0 Then
+                        Dim loanAccountNumber As String = b_AccountDalc.RetrieveByKey(lienInfoList(0).LoanAccountId.Value).AccountNumberForDisplay
                         strError.AppendFormat(" (Lien noted - Loan A/c No. '{0}')", loanAccountNumber)
                     End If
                 End If
@@ -621,9 +621,9 @@ Public Class BaseAccount
         Catch ex As Exception
             Throw ex
         Finally
-            BalAccount = Nothing
+            account = Nothing
             strError = Nothing
-            lst = Nothing
+            lienInfoList = Nothing
         End Try
     End Function
 
@@ -639,15 +639,15 @@ Public Class BaseAccount
         Try
             Dim message As String = String.Empty
             'check appropriate error message
-            Dim temp As Integer
-            SqlStoredProcedureExecutor.pr_b_LockUnlockAccount(temp, False, accountId, userId, orgElementId, String.Empty, message)
+            Dim returnValue As Integer
+            SqlStoredProcedureExecutor.pr_b_LockUnlockAccount(returnValue, False, accountId, userId, orgElementId, String.Empty, message)
             If Not String.IsNullOrEmpty(message) Then
                 Throw New ApplicationException(message)
             End If
-            If temp = 0 Then
+            If returnValue = 0 Then
                 'no Error
             Else
-                Throw New ApplicationException(temp)
+                Throw New ApplicationException(returnValue)
             End If
         Catch ex As Exception
             Throw ex
@@ -661,15 +661,15 @@ Public Class BaseAccount
     Public Shared Sub UnlockAccount(ByVal accountId As Integer?, ByVal userId As Integer, ByVal orgElementId As Integer, ByVal transaction As DbTransaction)
         Try
             Dim message As String = String.Empty
-            Dim temp As Integer
-            SqlStoredProcedureExecutor.pr_b_LockUnlockAccount(transaction, temp, False, accountId, userId, orgElementId, String.Empty, message)
+            Dim returnValue As Integer
+            SqlStoredProcedureExecutor.pr_b_LockUnlockAccount(transaction, returnValue, False, accountId, userId, orgElementId, String.Empty, message)
             If Not String.IsNullOrEmpty(message) Then
                 Throw New ApplicationException(message)
             End If
-            If temp = 0 Then
+            If returnValue = 0 Then
                 'no Error
             Else
-                Throw New ApplicationException(temp)
+                Throw New ApplicationException(returnValue)
             End If
         Catch ex As Exception
             Throw ex
@@ -677,17 +677,17 @@ Public Class BaseAccount
     End Sub
 
     ''' <summary>
-    ''' message is passed ByRef to the procedure and returned to the caller. message1 carries
-    ''' errors and is thrown when set.
+    ''' message is passed ByRef to the procedure and returned to the caller. errorMessage
+    ''' carries errors and is thrown when set.
     ''' </summary>
     Public Shared Function isAccountLocked(ByVal accountId As Integer, ByVal orgElementId As Integer, ByRef message As String) As Boolean
         Try
-            Dim message1 As String = String.Empty
+            Dim errorMessage As String = String.Empty
             Dim locked As Boolean
-            Dim temp As Integer
-            SqlStoredProcedureExecutor.pr_b_IsAccountLocked(temp, accountId, orgElementId, locked, message, message1)
-            If Not String.IsNullOrEmpty(message1) Then
-                Throw New ApplicationException(message1)
+            Dim returnValue As Integer
+            SqlStoredProcedureExecutor.pr_b_IsAccountLocked(returnValue, accountId, orgElementId, locked, message, errorMessage)
+            If Not String.IsNullOrEmpty(errorMessage) Then
+                Throw New ApplicationException(errorMessage)
             End If
             Return locked
 
@@ -703,16 +703,16 @@ Public Class BaseAccount
     Public Shared Sub LockAccount(ByVal accountId As Integer, ByVal userId As Integer, ByVal orgElementId As Integer, ByVal operationDescription As String)
         Try
             Dim message As String = String.Empty
-            Dim temp As Integer
-            SqlStoredProcedureExecutor.pr_b_LockUnlockAccount(temp, True, accountId, userId, orgElementId, operationDescription, message)
+            Dim returnValue As Integer
+            SqlStoredProcedureExecutor.pr_b_LockUnlockAccount(returnValue, True, accountId, userId, orgElementId, operationDescription, message)
 
             If Not String.IsNullOrEmpty(message) Then
                 Throw New ApplicationException(message)
             End If
-            If temp = 0 Then
+            If returnValue = 0 Then
                 'no Error
             Else
-                Throw New ApplicationException(temp)
+                Throw New ApplicationException(returnValue)
             End If
         Catch ex As Exception
             Throw ex

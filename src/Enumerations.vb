@@ -470,14 +470,14 @@ Public Class Enumerations
             ' Val reads the second-to-last part, e.g. "Cheque_Withdrawal_78_1" gives 78.
             If accountTypeCode = Val(transactionDescription.Split("_")(transactionDescription.Split("_").Length - 2)) Then
                 If Val(transactionDescription.Split("_")(transactionDescription.Split("_").Length - 1)) = transactionType Then
-                    Dim tp As String = String.Empty
+                    Dim descriptionText As String = String.Empty
                     ' Joins every part but the last two, each followed by a space, so
                     ' "Cheque_Withdrawal_78_1" becomes "Cheque Withdrawal " with the trailing
                     ' space kept.
                     For i As Integer = 0 To transactionDescription.Split("_").Length - 3
-                        tp &= transactionDescription.Split("_")(i) & Space(1)
+                        descriptionText &= transactionDescription.Split("_")(i) & Space(1)
                     Next
-                    transactionDescriptions.Add(New Model.x_TransactionDescription(value, tp))
+                    transactionDescriptions.Add(New Model.x_TransactionDescription(value, descriptionText))
                 End If
             End If
         Next
@@ -494,11 +494,11 @@ Public Class Enumerations
         For Each value As eTransactionDescription In [Enum].GetValues(GetType(eTransactionDescription))
             transactionDescription = [Enum].GetName(GetType(eTransactionDescription), value)
             If accountTypeCode = Val(transactionDescription.Split("_")(transactionDescription.Split("_").Length - 2)) Then
-                Dim tp As String = String.Empty
+                Dim descriptionText As String = String.Empty
                 For i As Integer = 0 To transactionDescription.Split("_").Length - 3
-                    tp &= transactionDescription.Split("_")(i) & Space(1)
+                    descriptionText &= transactionDescription.Split("_")(i) & Space(1)
                 Next
-                transactionDescriptions.Add(New Model.x_TransactionDescription(value, tp))
+                transactionDescriptions.Add(New Model.x_TransactionDescription(value, descriptionText))
             End If
         Next
         Return transactionDescriptions

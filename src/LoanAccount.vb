@@ -513,6 +513,7 @@ Public Class LoanAccount
     ''' </summary>
     Public Function OpenNewAccount(ByVal transaction As DbTransaction, Optional ByVal renewal As Boolean = False, Optional ByRef accountId As Integer = 0) As Boolean
         Dim addressId As Integer
+        Dim loanId As Integer
         Try
 
             With Me
@@ -524,11 +525,8 @@ Public Class LoanAccount
                 'LoanDetail
                 accountId = AccountDetails.AccountId
                 .Loan.AccountId = AccountDetails.AccountId
-                c_LoanDalc.Insert(.Loan, transaction, addressId)
-                ' addressId here receives the key of the new c_Loan row from the insert, not
-                ' an address. It is overwritten again by each address insert further down, so
-                ' read it right after each insert.
-                .Loan.LoanId = addressId
+                c_LoanDalc.Insert(.Loan, transaction, loanId)
+                .Loan.LoanId = loanId
                 ' The interest history row is only inserted when a rate is present.
                 ' GetAccountDetails later throws if an account has no history row.
                 If _loanInterestHistory.InterestRate IsNot Nothing Then
@@ -1497,7 +1495,7 @@ Public Class LoanAccount
     End Function
 
     Private Shared Function GetLienAmountBalance(ByVal accountId As Integer, Optional ByVal fdLienInfoId As Integer = 0) As Decimal
-        Dim lienInfoList As New Database(ConfigManager.ConnectionStringName)
+        Dim db As New Database(ConfigManager.ConnectionStringName)
         Dim fdBalanceInfoBuilder As New StringBuilder
         Dim dataSet As DataSet
         Try
@@ -1506,7 +1504,7 @@ Public Class LoanAccount
             If fdLienInfoId <> 0 Then
                 fdBalanceInfoBuilder.AppendFormat(" and FdLienInfoId <> {0}", fdLienInfoId)
             End If
-            dataSet = lienInfoList.ExecuteDataSet(CommandType.Text, fdBalanceInfoBuilder.ToString)
+            dataSet = db.ExecuteDataSet(CommandType.Text, fdBalanceInfoBuilder.ToString)
             ' SUM over no rows returns NULL, which becomes an empty string and then 0 through
             ' Val.
             Return CDec(Val(dataSet.Tables(0).Rows(0)("LienBalance").ToString))
@@ -1515,19 +1513,19 @@ Public Class LoanAccount
         Finally
             fdBalanceInfoBuilder = Nothing
             dataSet = Nothing
-            lienInfoList = Nothing
+            db = Nothing
         End Try
     End Function
 
     Public Shared Function GetWeightedAverageInterestRate(ByVal fdLienInfoList As DataTable) As Decimal
         Dim sumOfAmount As Decimal
         Dim multipleOfAmountAndRate As Decimal
-        Dim fdDetailsList As New Database(ConfigManager.ConnectionStringName)
+        Dim db As New Database(ConfigManager.ConnectionStringName)
         Dim dataSet As DataSet
 
         Try
             For Each fdlienDetails As DataRow In fdLienInfoList.Rows
-                dataSet = fdDetailsList.ExecuteDataSet(CommandType.Text, String.Format("select DepositAmount,InterestRate from vw_DepositDetails where AccountId = {0}", CInt(fdlienDetails("DepositAccountId"))))
+                dataSet = db.ExecuteDataSet(CommandType.Text, String.Format("select DepositAmount,InterestRate from vw_DepositDetails where AccountId = {0}", CInt(fdlienDetails("DepositAccountId"))))
                 multipleOfAmountAndRate += dataSet.Tables(0).Rows(0)("DepositAmount") * dataSet.Tables(0).Rows(0)("InterestRate")
                 sumOfAmount += dataSet.Tables(0).Rows(0)("DepositAmount")
             Next
@@ -1540,13 +1538,13 @@ Public Class LoanAccount
             Throw ex
         Finally
             dataSet = Nothing
-            fdDetailsList = Nothing
+            db = Nothing
         End Try
     End Function
 
     Public Function GetApplicableInterestRate(ByVal accountId As Integer, ByVal workingDate As DateTime) As Decimal?
         Dim loanInterestHistoryList As New List(Of c_LoanInterestHistory)
-        Dim loanInterestHistoryXQuery As New StringBuilder
+        Dim loanInterestHistoryCriteria As New StringBuilder
         Try
             ' GetAccountDetails loads everything into this instance and appends to its lists.
             ' Calling this method repeatedly on one instance therefore keeps growing those
@@ -1559,12 +1557,12 @@ Public Class LoanAccount
                 End If
             End With
 
-            loanInterestHistoryXQuery.AppendFormat(" AccountId = {0} and (ToDate is null", accountId)
+            loanInterestHistoryCriteria.AppendFormat(" AccountId = {0} and (ToDate is null", accountId)
             ' Picks the open-ended row (no ToDate) or the row whose range contains the working
             ' date. The date is written as MM-dd-yyyy inside the SQL literal. If both match, the
             ' row whose range contains the working date is used.
-            loanInterestHistoryXQuery.AppendFormat(" or ('{0}' between FromDate and ToDate))", workingDate.Date.ToString("MM-dd-yyyy"))
-            loanInterestHistoryList = c_LoanInterestHistoryDalc.Retrieve(loanInterestHistoryXQuery.ToString).OrderBy(Function(history) history.ToDate Is Nothing).ToList()
+            loanInterestHistoryCriteria.AppendFormat(" or ('{0}' between FromDate and ToDate))", workingDate.Date.ToString("MM-dd-yyyy"))
+            loanInterestHistoryList = c_LoanInterestHistoryDalc.Retrieve(loanInterestHistoryCriteria.ToString).OrderBy(Function(history) history.ToDate Is Nothing).ToList()
             Dim interestRate As Decimal?
             If loanInterestHistoryList.Count > 0 Then
                 interestRate = loanInterestHistoryList(0).InterestRate
@@ -1582,7 +1580,7 @@ Public Class LoanAccount
             Throw ex
         Finally
             loanInterestHistoryList = Nothing
-            loanInterestHistoryXQuery = Nothing
+            loanInterestHistoryCriteria = Nothing
         End Try
     End Function
 

@@ -82,10 +82,10 @@ Partial Public Class SavingAccount
 
         MyBase.ModifyAccount(transaction)
 
-        Dim log As Guid? = Nothing
+        Dim logId As Guid? = Nothing
         ' The Guid is passed ByRef so that the same value can be handed to LogModifications
         ' below, pairing the old-value entry with the modification entry.
-        LogOldValues(log, transaction)
+        LogOldValues(logId, transaction)
 
         Dim cnt As Integer
 
@@ -122,7 +122,7 @@ Partial Public Class SavingAccount
             b_AccountSocietyMappingDalc.Update(AccountDetails.AccountSocietyMapping, transaction)
         End If
 
-        LogModifications(log, transaction)
+        LogModifications(logId, transaction)
 
     End Function
 

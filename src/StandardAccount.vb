@@ -98,12 +98,12 @@ Public Class StandardAccount
 
             ' Joints are appended without clearing JointDetails first, so loading twice into one
             ' instance lists each joint twice.
-            For Each dalmodel As b_Joint In jointDalcList
-                jointDetailWrapper = New JointWrapper(dalmodel)
+            For Each joint As b_Joint In jointDalcList
+                jointDetailWrapper = New JointWrapper(joint)
                 ' The address is fetched only when the joint has an AddressId. Otherwise Address
                 ' stays as the wrapper was built.
-                If dalmodel.AddressId.HasValue Then
-                    jointDetailWrapper.Address = b_AddressDalc.RetrieveByKey(dalmodel.AddressId)
+                If joint.AddressId.HasValue Then
+                    jointDetailWrapper.Address = b_AddressDalc.RetrieveByKey(joint.AddressId)
                 End If
                 JointDetails.Add(jointDetailWrapper)
                 jointDetailWrapper = Nothing
@@ -172,13 +172,13 @@ Public Class StandardAccount
                 b_AddressDalc.Update(JointDetails(counter).Address, transaction)
                 b_JointDalc.Update(existingJoint, transaction)
             Else
-                Dim addressWrapper As JointWrapper = JointDetails(counter)
+                Dim newJoint As JointWrapper = JointDetails(counter)
                 Dim addressId As Integer
-                b_AddressDalc.Insert(addressWrapper.Address, transaction, addressId)
-                addressWrapper.AddressId = addressId
+                b_AddressDalc.Insert(newJoint.Address, transaction, addressId)
+                newJoint.AddressId = addressId
 
-                addressWrapper.AccountId = AccountDetails.AccountId
-                b_JointDalc.Insert(addressWrapper, transaction)
+                newJoint.AccountId = AccountDetails.AccountId
+                b_JointDalc.Insert(newJoint, transaction)
             End If
         Next
         LogModifications(guid, transaction)
@@ -211,7 +211,7 @@ Public Class StandardAccount
 
     Public Overloads Function OpenNewAccount(ByVal transaction As DbTransaction) As Boolean
 
-        Dim jointImageId As Integer
+        Dim addressId As Integer
         Try
             ApplyBussinessLogic()
             MyBase.OpenNewAccount(transaction)
@@ -220,8 +220,8 @@ Public Class StandardAccount
             ' carry the new AddressId.
             For Each jointDetail As JointWrapper In JointDetails
                 'Save joint address
-                b_AddressDalc.Insert(jointDetail.Address, transaction, jointImageId)
-                jointDetail.AddressId = jointImageId
+                b_AddressDalc.Insert(jointDetail.Address, transaction, addressId)
+                jointDetail.AddressId = addressId
                 jointDetail.AccountId = AccountDetails.AccountId
                 b_JointDalc.Insert(jointDetail, transaction)
             Next

@@ -119,7 +119,7 @@ Public Class Transaction
 
         Dim error_message As String = String.Empty
         Dim errorNumber As Integer
-        Dim optionals As List(Of b_ApplicationConfig)
+        Dim applicationConfigs As List(Of b_ApplicationConfig)
         Dim whereClause As String
         Dim otherBranchConnectionString As String
         Dim ourBranchConnectionString As String = ConfigManager.ConnectionStringName
@@ -130,14 +130,14 @@ Public Class Transaction
         ' from the head-office configuration. The their-branch procedure then runs against that
         ' branch's database.
         whereClause = String.Format("orgElementID = {0}", transactionAnyWhere.OrgElementId)
-        optionals = DataAccessLayer.b_ApplicationConfigDalc.Retrieve(whereClause, hoConnectionStringName)
+        applicationConfigs = DataAccessLayer.b_ApplicationConfigDalc.Retrieve(whereClause, hoConnectionStringName)
 
         ' Zero matching config rows and several matching rows both stop the pass here, before
         ' either branch database is opened.
-        If optionals.Count <> 1 Then
+        If applicationConfigs.Count <> 1 Then
             Throw New ApplicationException("Other branch connection string name not found.")
         Else
-            otherBranchConnectionString = optionals(0).ConnectionStringName
+            otherBranchConnectionString = applicationConfigs(0).ConnectionStringName
         End If
 
         Dim otherBranchDatabase As New Database(otherBranchConnectionString)
@@ -166,15 +166,15 @@ Public Class Transaction
                 End If
 
                 'Now call the sp to pass the transaction in our branch
-                Using otherConnection As DbConnection = ourBranchDatabase.CreateConnection
-                    Dim otherTransaction As DbTransaction = Nothing
+                Using ourBranchConnection As DbConnection = ourBranchDatabase.CreateConnection
+                    Dim ourBranchTransaction As DbTransaction = Nothing
                     Try
 
-                        otherConnection.Open()
-                        otherTransaction = otherConnection.BeginTransaction()
+                        ourBranchConnection.Open()
+                        ourBranchTransaction = ourBranchConnection.BeginTransaction()
 
                         'Call SP to save
-                        SqlStoredProcedureExecutor.pr_x_transactionAnyWhereOurBranchEffects(otherTransaction, errorNumber, transactionAnyWhere.TransactionAnyWhereId, orgElementId, userId, ourBranchRemarks, Nothing, error_message, False, ourBranchConnectionString)
+                        SqlStoredProcedureExecutor.pr_x_transactionAnyWhereOurBranchEffects(ourBranchTransaction, errorNumber, transactionAnyWhere.TransactionAnyWhereId, orgElementId, userId, ourBranchRemarks, Nothing, error_message, False, ourBranchConnectionString)
 
                         'Throw exception on sp errors
                         If String.IsNullOrEmpty(error_message) = False Then
@@ -188,17 +188,17 @@ Public Class Transaction
                         ' Our branch commits at this point, while the other branch's transaction
                         ' is still pending. It commits further down only if no exception has
                         ' reached it.
-                        otherTransaction.Commit()
+                        ourBranchTransaction.Commit()
 
                     Catch ex As Exception
-                        If otherTransaction IsNot Nothing Then otherTransaction.Rollback()
+                        If ourBranchTransaction IsNot Nothing Then ourBranchTransaction.Rollback()
 
                         Throw ex
 
                     Finally
-                        otherConnection.Close()
+                        ourBranchConnection.Close()
                         ourBranchDatabase = Nothing
-                        otherTransaction = Nothing
+                        ourBranchTransaction = Nothing
 
                     End Try
                 End Using
